@@ -192,7 +192,7 @@ Public Class CGSII
             _hibanList.Clear()
 
             For Each rec As DataRecord In DataRecords
-                If (rec.ControlByte.IsDLT = False OrElse rec.ControlByte.IsOTR = False) AndAlso _
+                If (rec.ControlByte.IsDLT = False AndAlso rec.ControlByte.IsOTR = False) AndAlso _
                     _hibanList.IndexOf(rec.Hiban) < 0 Then
                     _hibanList.Add(rec.Hiban)
                 End If
@@ -211,7 +211,7 @@ Public Class CGSII
             _irobanList.Clear()
 
             For Each rec As DataRecord In DataRecords
-                If (rec.ControlByte.IsDLT = False OrElse rec.ControlByte.IsOTR = False) AndAlso _
+                If (rec.ControlByte.IsDLT = False AndAlso rec.ControlByte.IsOTR = False) AndAlso _
                     _irobanList.IndexOf(rec.Iroban) < 0 Then
                     _irobanList.Add(rec.Iroban)
                 End If
@@ -230,7 +230,7 @@ Public Class CGSII
             _renbanList.Clear()
 
             For Each rec As DataRecord In DataRecords
-                If (rec.ControlByte.IsDLT = False OrElse rec.ControlByte.IsOTR = False) AndAlso _
+                If (rec.ControlByte.IsDLT = False AndAlso rec.ControlByte.IsOTR = False) AndAlso _
                     _renbanList.IndexOf(rec.Renban) < 0 Then
                     _renbanList.Add(rec.Renban)
                 End If
@@ -1170,7 +1170,7 @@ Public Class CGSII
         For Each h As Byte In Me.HibanList
             copy.HibanList.Add(h)
         Next
-        For Each i As Byte In Me.IrobanList
+        For Each i As UInt16 In Me.IrobanList
             copy.IrobanList.Add(i)
         Next
 
@@ -1884,11 +1884,11 @@ Public Class CGSII
     ''' <returns>true/昇順, false/昇順でない場合あり</returns>
     ''' <remarks></remarks>
     Public Function CheckKoshibanAskOrder(ByRef errIndexList As List(Of Integer)) As Boolean
-        ' errIndexList is not created here, so the caller must pass an allocated list. Entries are
-        ' appended to whatever it already holds.
         If Me.DataRecords.Count < 1 Then
             Throw New CGSIIException("CGSIIデータが設定されていません。")
         End If
+
+        errIndexList = New List(Of Integer)
 
         Dim prevKoshiban As UInteger = 0
         For i As Integer = 0 To Me.DataNum - 1
@@ -2250,16 +2250,14 @@ Public Class CGSII
         Dim renban As Byte = 1
         Dim koshiban As UInteger = 0
 
-        ' The koshiban comparison runs for every record, OTR and DLT included. So an OTR or DLT
-        ' record whose koshiban differs from the current one also restarts the count at 1. OTR and
-        ' DLT records keep their own renban and use up no number. Renban is a Byte, so the
-        ' increment after the 255th counted record of one koshi raises OverflowException.
+        ' Only records that are neither OTR nor DLT are compared and counted. OTR and DLT records
+        ' keep their own renban and use up no number. Renban is a Byte, so the increment after the
+        ' 255th counted record of one koshi raises OverflowException.
         For i As Integer = 0 To Me.DataRecords.Count - 1
-            If Me.DataRecords(i).Koshiban <> koshiban Then
-                renban = 1
-            End If
-
             If Me.DataRecords(i).ControlByte.IsOTR = False AndAlso Me.DataRecords(i).ControlByte.IsDLT = False Then
+                If Me.DataRecords(i).Koshiban <> koshiban Then
+                    renban = 1
+                End If
                 koshiban = Me.DataRecords(i).Koshiban
                 Me.DataRecords(i).Renban = renban
                 renban += 1
@@ -2972,26 +2970,32 @@ Public Class CGSII
         Next
         Dim dispHaribansFlg As Boolean = If(dispHaribans Is Nothing, False, True)
 
+        ' 越が終わるごとに、その越の針ごとの色を登録する
+        Dim addKoshiColors As Action =
+            Sub()
+                For i As Integer = 0 To haribanTotal - 1
+                    If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示葉一覧に存在する葉
+                        If colorList(i).Count >= minColorNum Then
+                            ' minColorNum is tested against the full distinct count before the
+                            ' key is cut to maxColorNum. Identical keys from different koshi
+                            ' or haribans are stored once.
+                            Dim sortedString As String = CreateStringFromColorIdList(colorList(i), maxColorNum)
+
+                            If colorStringList.IndexOf(sortedString) = -1 Then '未登録色
+                                '未登録色をリストに追加
+                                colorStringList.Add(sortedString)
+                            End If
+                        End If
+                    End If
+                Next
+            End Sub
+
         For Each dr As DataRecord In Me.DataRecords
             If dr.ControlByte.IsOTR = False AndAlso dr.ControlByte.IsDLT = False Then
                 'レコード前処理、越が変わった段階で前行の処理
                 If dr.Koshiban <> currentKoshiban Then
 
-                    For i As Integer = 0 To haribanTotal - 1
-                        If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示葉一覧に存在する葉
-                            If colorList(i).Count >= minColorNum Then
-                                ' minColorNum is tested against the full distinct count before the
-                                ' key is cut to maxColorNum. Identical keys from different koshi
-                                ' or haribans are stored once.
-                                Dim sortedString As String = CreateStringFromColorIdList(colorList(i), maxColorNum)
-
-                                If colorStringList.IndexOf(sortedString) = -1 Then '未登録色
-                                    '未登録色をリストに追加
-                                    colorStringList.Add(sortedString)
-                                End If
-                            End If
-                        End If
-                    Next
+                    addKoshiColors()
 
                     '色リストの初期化
                     colorList = New List(Of Byte)(haribanTotal - 1) {}
@@ -3025,6 +3029,7 @@ Public Class CGSII
                 currentKoshiban = dr.Koshiban
             End If
         Next
+        addKoshiColors()
 
         '最終設定
         Dim cgsColorList As New List(Of List(Of Byte))
@@ -3099,7 +3104,7 @@ Public Class CGSII
             ' isAscending affects the id order inside each list, not the order of the lists.
             If isAscending Then '昇順
                 For i As Integer = 0 To cgsColorListSorted.Count - 1
-                    If cgsColorListSorted.Count > 1 Then
+                    If cgsColorListSorted(i).Count > 1 Then
                         cgsColorListSorted(i).Reverse()
                     End If
                 Next

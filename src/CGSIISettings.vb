@@ -287,6 +287,35 @@ Public Module CGSIISettings
             If autoWrite Then Write()
         End Set
     End Property
+
+    ''' <summary>フラグ設定の種類</summary>
+    Enum SaveFlags
+        LastCGSIIDirPathMode
+        WritesRecordIndex
+    End Enum
+
+    ''' <summary>文字列設定の種類</summary>
+    Enum DataCategory
+        CGSIIDirPath
+    End Enum
+
+    ''' <summary>指定した名前のフラグ設定を取得します。</summary>
+    Function GetBoolean(ByVal flag As SaveFlags) As Boolean
+        Select Case flag
+            Case SaveFlags.LastCGSIIDirPathMode
+                Return LastCGSIIDirPathMode
+            Case Else
+                Return WritesRecordIndex
+        End Select
+    End Function
+
+    ''' <summary>指定した名前の文字列設定を設定し、設定ファイルに保存します。</summary>
+    Sub SetString(ByVal category As DataCategory, ByVal value As String)
+        Select Case category
+            Case DataCategory.CGSIIDirPath
+                CGSIIDirPath = value
+        End Select
+    End Sub
 #End Region
 
 #Region "シリアライズ・デシリアライズ関連メソッド"

@@ -273,19 +273,19 @@ Public Class SoshikiData : Implements ICloneable
 		Dim trueX As Integer = 0
 		Dim trueY As Integer = 0
 
-		If x + Me.DX >= Me.YokoNum Then
-			trueX = x + Me.DX - Me.YokoNum
-		ElseIf x + Me.DX < 0 Then
-			trueX = x + Me.DX + Me.YokoNum
+		If x - Me.DX >= Me.YokoNum Then
+			trueX = x - Me.DX - Me.YokoNum
+		ElseIf x - Me.DX < 0 Then
+			trueX = x - Me.DX + Me.YokoNum
 		Else
-			trueX = x + Me.DX
+			trueX = x - Me.DX
 		End If
-		If y + Me.DY >= Me.TateNum Then
-			trueY = y + Me.DY - Me.TateNum
-		ElseIf y + Me.DY < 0 Then
-			trueY = y + Me.DY + Me.TateNum
+		If y - Me.DY >= Me.TateNum Then
+			trueY = y - Me.DY - Me.TateNum
+		ElseIf y - Me.DY < 0 Then
+			trueY = y - Me.DY + Me.TateNum
 		Else
-			trueY = y + Me.DY
+			trueY = y - Me.DY
 		End If
 
 		Try

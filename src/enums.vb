@@ -51,6 +51,29 @@ Public Enum JacType As Byte
     Bansanji
     Endless
 End Enum
+''' <summary>
+''' JacTypeの拡張メソッド
+''' </summary>
+Public Module JacTypeExtension
+    ''' <summary>
+    ''' ジャカード種別の日本語名を取得します。未定義の値は数値の文字列を返します。
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToJpString(ByVal value As JacType) As String
+        Select Case value
+            Case JacType.Nishijin
+                Return "西陣"
+            Case JacType.Kiryuu
+                Return "桐生"
+            Case JacType.Bansanji
+                Return "バンサンジ"
+            Case JacType.Endless
+                Return "エンドレス"
+            Case Else
+                Return CByte(value).ToString()
+        End Select
+    End Function
+End Module
 Public Enum LineBoldType
     StaticBold
     DependsOnZoomRate
