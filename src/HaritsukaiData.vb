@@ -1405,13 +1405,13 @@ setColor:
                     Case 900, 1000
                         Haribans.Add(retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * ((gyouNum - 2) \ 3)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 * 2)) + retsuNum \ 2 - 1)
+                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2)) + retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                     Case 1200
                         Haribans.Add(retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * ((gyouNum - 2) \ 4)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 4 * 2)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 4 * 3)) + retsuNum \ 2 - 1)
+                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 2)) + retsuNum \ 2 - 1)
+                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 3)) + retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                 End Select
             Case JacType.Kiryuu
@@ -1431,8 +1431,8 @@ setColor:
                         Haribans.Add(retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 - 2)) + retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 + 1)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 * 2 - 1)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 * 2 + 2)) + retsuNum \ 2 - 1)
+                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 - 1)) + retsuNum \ 2 - 1)
+                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 + 2)) + retsuNum \ 2 - 1)
                         Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                 End Select
             Case JacType.Endless
