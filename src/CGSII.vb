@@ -104,15 +104,10 @@ Public Class CGSII
     Private _firstKoshiban As UInteger
     Public Property FirstKoshiban() As UInteger
         Get
-            ' When the cached list already has entries it is used as it is, so the result reflects
-            ' the last rebuild of KoshibanList. Only an empty cache triggers a rebuild, and 0 is
-            ' returned when there is no qualifying record.
-            If _koshibanList.Count < 1 Then
-                If KoshibanList.Count < 1 Then
-                    _firstKoshiban = 0
-                Else
-                    _firstKoshiban = _koshibanList.Item(0)
-                End If
+            ' KoshibanList rebuilds the list from DataRecords, and 0 is returned when there is no
+            ' qualifying record.
+            If KoshibanList.Count < 1 Then
+                _firstKoshiban = 0
             Else
                 _firstKoshiban = _koshibanList.Item(0)
             End If
@@ -127,12 +122,8 @@ Public Class CGSII
     Private _finalKoshiban As UInteger
     Public Property FinalKoshiban() As UInteger
         Get
-            If _koshibanList.Count < 1 Then
-                If KoshibanList.Count < 1 Then
-                    _finalKoshiban = 0
-                Else
-                    _finalKoshiban = _koshibanList.Item(_koshibanList.Count - 1)
-                End If
+            If KoshibanList.Count < 1 Then
+                _finalKoshiban = 0
             Else
                 _finalKoshiban = _koshibanList.Item(_koshibanList.Count - 1)
             End If
@@ -751,12 +742,13 @@ Public Class CGSII
         End Try
 
         ' DataProblem packs every finding into one Integer. The title checks add 1 for
-        ' ExtDataTypeNum, 2 for FileNum, 4 for FileSerialNum, 8 for EOFFlg, 64 for RecIndexOffset,
-        ' 128 for FileIndexOffset, 256 for HariNum, 512 for GyouNum, 1024 for RetsuNum, 2048 for
-        ' StdDataByteNum and 4096 for ExtByteNum. The record loop adds 65536 for a serial gap and
-        ' 262144 for a renban gap. These checks run only after the file is closed and only if
-        ' parsing did not throw. CheckTitleBlock reads DataRecords(0) and TableData, so a file
-        ' with no complete data record, or with no table data, fails here instead.
+        ' ExtDataTypeNum, 2 for FileNum, 4 for FileSerialNum, 8 for EOFFlg, 16 for StartRecSerialNum,
+        ' 32 for EndRecSerialNum, 64 for RecIndexOffset, 128 for FileIndexOffset, 256 for HariNum,
+        ' 512 for GyouNum, 1024 for RetsuNum, 2048 for StdDataByteNum and 4096 for ExtByteNum. The
+        ' record loop adds 65536 for a serial gap and 262144 for a renban gap. These checks run
+        ' only after the file is closed and only if parsing did not throw. CheckTitleBlock reads
+        ' DataRecords(0) and TableData, so a file with no complete data record, or with no table
+        ' data, fails here instead.
         If CheckTitleBlock() = False Then
             If Me.IsTrueExtDataTypeNum = False Then
                 problem = problem Or 1
@@ -774,6 +766,12 @@ Public Class CGSII
 
             If Me.IsTrueFileIndexOffset = False Then
                 problem = problem Or 128
+            End If
+            If Me.IsTrueStartRecSerialNum = False Then
+                problem = problem Or 16
+            End If
+            If Me.IsTrueEndRecSerialNum = False Then
+                problem = problem Or 32
             End If
             If Me.IsTrueRecIndexOffset = False Then
                 problem = problem Or 64

@@ -89,6 +89,14 @@ Public Class CGSIITests
         Assert.Equal({ProblemType.ExtDataTypeNum, ProblemType.ExtByteNum, ProblemType.RecSerialNumContinuity, ProblemType.RenbanContinuity},
                      problem.ProblemList.ToArray())
         Assert.EndsWith("(051001)", problem.Message)
+
+        design = NewDesign(2, 3)
+        design.Title.StartRecSerialNum = 5
+        design.Write(InDir("b.CGS"), False)
+        problem = New CGSII(InDir("b.CGS")).DataProblem
+        Assert.Equal(16, problem.Code)
+        Assert.True(problem.HasProblem)
+        Assert.EndsWith("(000010)", problem.Message)
     End Sub
 
     <Fact>
@@ -271,6 +279,7 @@ Public Class CGSIITests
         design.DataRecords(2).ControlByte.IsOTR = True
         design.RenumberKoshiban()
         Assert.Equal({1UI, 1UI, 7UI, 2UI, 2UI, 3UI}, design.DataRecords.Select(Function(r) r.Koshiban))
+        Assert.Equal({1UI, 3UI}, {design.FirstKoshiban, design.FinalKoshiban})
 
         design.DataRecords(3).RecordSerialNum = 40
         design.DataRecords(0).ControlByte.IsEOC = True
@@ -282,6 +291,10 @@ Public Class CGSIITests
         Assert.Equal({5}, Enumerable.Range(0, 6).Where(Function(i) design.DataRecords(i).ControlByte.IsEOC))
         Assert.True(design.CheckRenbanContinuity())
         Assert.True(design.CheckTitleBlock())
+
+        design = NewDesign(3, 2)
+        design.RenumberKoshiban(5)
+        Assert.True(design.CheckKoshibanContinuity())
 
         design = NewDesign(50, 5)
         design.CreateRecordIndex()
