@@ -943,9 +943,10 @@ Public Class CGSII
             Throw New CGSIIException("CGSIIデータが設定されていません。")
         End If
 
-        ' FileMode.Create truncates an existing file before anything is written. An exception
-        ' part-way therefore leaves a partial file behind, and FilePath keeps its old value.
-        Using fs As FileStream = File.Open(filePath, FileMode.Create, FileAccess.Write)
+        ' The bytes are gathered in memory and the file is replaced only once they are complete. An
+        ' exception part-way therefore leaves an existing file as it was, and FilePath keeps its
+        ' old value.
+        Using fs As New MemoryStream
             Try
                 ' With correctsData False, the header, the title and the record flags are written
                 ' exactly as they are held in memory.
@@ -978,6 +979,7 @@ Public Class CGSII
                     Next
                 End If
 
+                File.WriteAllBytes(filePath, fs.ToArray())
                 Me.FilePath = filePath
 
             Catch ex As Exception
@@ -1203,9 +1205,10 @@ Public Class CGSII
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        ' An obj that is not a CGSII throws InvalidCastException. Nothing for obj, or a CgsSign or
-        ' FilePath of Nothing on this instance, throws NullReferenceException.
-        Dim other As CGSII = CType(obj, CGSII)
+        ' Nothing, or an obj that is not a CGSII, gives False. A CgsSign or FilePath of Nothing on
+        ' this instance throws NullReferenceException.
+        Dim other As CGSII = TryCast(obj, CGSII)
+        If other Is Nothing Then Return False
 
         If Not Me.CgsSign.Equals(other.CgsSign) Then
             Return False
@@ -2930,9 +2933,9 @@ Public Class CGSII
     ''' <param name="filePath">256色以下にカラーリングされたビットマップファイルパス</param>
     ''' <remarks></remarks>
     Public Sub SetPaletteDataFromBitmap8(ByVal filePath As String)
-        Dim bmp As New Bitmap(filePath)
-
-        Call SetPaletteDataFromBitmap8(bmp)
+        Using bmp As New Bitmap(filePath)
+            Call SetPaletteDataFromBitmap8(bmp)
+        End Using
 
         Return
     End Sub

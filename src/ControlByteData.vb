@@ -120,7 +120,8 @@ Public Class ControlByteData
     ''' Equals
     ''' </summary>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Dim cb As ControlByteData = CType(obj, ControlByteData)
+        Dim cb As ControlByteData = TryCast(obj, ControlByteData)
+        If cb Is Nothing Then Return False
         If (Me.IsEOC <> cb.IsEOC) Then Return False
         If (Me.IsEOF <> cb.IsEOF) Then Return False
         If (Me.IsOTR <> cb.IsOTR) Then Return False

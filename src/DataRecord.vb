@@ -128,7 +128,8 @@ Public Class DataRecord : Implements ICloneable
 	''' <summary>オブジェクトが等しいかを返します。HoleHaribansは比較しません。</summary>
 	''' <param name="obj">対象とする別のオブジェクト。</param>
 	Public Overrides Function Equals(ByVal obj As Object) As Boolean
-		Dim targetObj As DataRecord = CType(obj, DataRecord)
+		Dim targetObj As DataRecord = TryCast(obj, DataRecord)
+		If targetObj Is Nothing Then Return False
 
 		If Not Me.ControlByte.Equals(targetObj.ControlByte) Then Return False
 		If Me.RecordSerialNum <> targetObj.RecordSerialNum Then Return False

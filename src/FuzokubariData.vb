@@ -17,7 +17,6 @@ Public Class FuzokubariData
   Public Sub New(ByVal filePath As String)
     _hariNum = 0
     _haribanList = New List(Of UShort)
-    ' Read appends to the list without clearing it.
     Read(filePath)
   End Sub
 
@@ -45,6 +44,7 @@ Public Class FuzokubariData
         ' Each position takes two bytes, so 3 needles read 6 bytes. A count of 0 gives an empty
         ' array and no loop pass.
         fs.Read(haribanFromHaribanList, 0, _hariNum * 2)
+        HaribanList.Clear()
         For i As Integer = 0 To _hariNum - 1
           ' Positions are stored zero-based and kept one-based, so a stored 0 becomes needle 1.
           Dim number As UShort = BitConverter.ToUInt16(haribanFromHaribanList, (i * 2)) + 1
@@ -54,9 +54,10 @@ Public Class FuzokubariData
 
       '張付け格納ディレクトリへの登録
       If CGSIISettings.LastHaritsukaiDirPathMode = True Then
-        ' The folder is everything before the last backslash.
+        ' The folder is everything before the last backslash. A path with no backslash names no
+        ' folder, and the one already saved is kept.
         Dim IndexOfSlash As Integer = filePath.LastIndexOf("\")
-        CGSIISettings.HaritsukaiDirPath = filePath.Substring(0, IndexOfSlash)
+        If IndexOfSlash >= 0 Then CGSIISettings.HaritsukaiDirPath = filePath.Substring(0, IndexOfSlash)
       End If
 
     Catch ex As Exception

@@ -199,7 +199,7 @@ Public Class HaritsukaiData
             _hariKinouData = value
         End Set
     End Property
-    Private _hariKinouData As Byte()
+    Private _hariKinouData As Byte() = {}
 
     Private _filePath As String
     ''' <summary>
@@ -455,16 +455,19 @@ Public Class HaritsukaiData
 
 
                     '吊方データ
+                    TsurikataList.Clear()
                     Do While (file.Position < file.Length)
                         ' Each record is 1 byte of KinouID, a 2-byte count, and then that many
-                        ' UInt16 values. Records repeat until the end of the file. They are
-                        ' appended to TsurikataList, which is not cleared here.
+                        ' UInt16 values. Records repeat until the end of the file, and TsurikataList
+                        ' holds only this file's records.
                         Dim tsurikata As New Tsurikata
 
                         tsurikata.KinouID = file.ReadByte()
                         file.Read(buf, 0, 2)
                         tsurikata.HariNum = BitConverter.ToUInt16(buf, 0)
-                        ReDim buf(tsurikata.HariNum * 2 - 1)
+                        ' At least 2 bytes are kept, so a record with a count of 0 still leaves
+                        ' room for the next record's count.
+                        ReDim buf(Math.Max(tsurikata.HariNum * 2, 2) - 1)
                         file.Read(buf, 0, tsurikata.HariNum * 2)
 
                         For i As Integer = 0 To tsurikata.HariNum - 1
@@ -492,9 +495,10 @@ Public Class HaritsukaiData
         Read()
 
         If CGSIISettings.LastHaritsukaiDirPathMode(True) Then
-            ' This stores the folder part of the path, so the path must contain a backslash.
+            ' This stores the folder part of the path. A path with no backslash names no folder,
+            ' and the one already stored is kept.
             Dim i As Integer = filePath.LastIndexOf("\")
-            CGSIISettings.HaritsukaiDirPath(True) = filePath.Substring(0, i)
+            If i >= 0 Then CGSIISettings.HaritsukaiDirPath(True) = filePath.Substring(0, i)
         End If
     End Sub
 
@@ -503,7 +507,8 @@ Public Class HaritsukaiData
     ''' </summary>
     ''' <param name="filePath">書き込む針使いファイルのフルパス</param>
     Public Sub Write(ByVal filePath As String)
-        Using file As IO.FileStream = IO.File.Open(filePath, IO.FileMode.Create, IO.FileAccess.Write)
+        ' The bytes are gathered in memory, so a failure part-way leaves an existing file as it was.
+        Using file As New IO.MemoryStream
             Try
                 ' The layout is a 30-byte header followed by one function byte per needle.
                 ' Tsurikata records are appended after that.
@@ -630,8 +635,8 @@ Public Class HaritsukaiData
                     file.Write(datas, 0, 3 + tsurikata.HariNum * 2)
                 Next
 
-                ' FilePath is updated only after every byte has been written. FileMode.Create has
-                ' already truncated any existing file.
+                ' FilePath is updated only after every byte has been written.
+                IO.File.WriteAllBytes(filePath, file.ToArray())
                 Me.FilePath = filePath
 
             Catch ex As Exception
@@ -677,6 +682,7 @@ Public Class HaritsukaiData
         hd.KoukanRightID = KoukanRightID
         hd.BoutouID = BoutouID
         hd.FumiseID = FumiseID
+        hd.TsurikataList = TsurikataList.Select(Function(t) CType(t.Clone(), Tsurikata)).ToList()
 
         ' The color array is shared, not copied. Calling SetHaritsukaiColor on either object
         ' changes both.
@@ -690,7 +696,8 @@ Public Class HaritsukaiData
     ''' Tsurikata and colors are ignored.
     ''' </summary>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Dim hd As HaritsukaiData = CType(obj, HaritsukaiData)
+        Dim hd As HaritsukaiData = TryCast(obj, HaritsukaiData)
+        If hd Is Nothing Then Return False
 
         If HariNum <> hd.HariNum Then Return False
         If SplitNum <> hd.SplitNum Then Return False

@@ -158,11 +158,10 @@ Public Class HibakoData
         Read()
 
         ' When the setting is on, the part before the last backslash is remembered. A path
-        ' with no backslash gives -1, and Substring then throws after the file has already
-        ' been read.
+        ' with no backslash names no folder, and the one already remembered is kept.
         If CGSIISettings.LastHibakoDirPathMode(True) Then
             Dim delimiterInd As Integer = filePath.LastIndexOf("\")
-            CGSIISettings.HibakoDirPath(True) = filePath.Substring(0, delimiterInd)
+            If delimiterInd >= 0 Then CGSIISettings.HibakoDirPath(True) = filePath.Substring(0, delimiterInd)
         End If
     End Sub
 
@@ -171,10 +170,14 @@ Public Class HibakoData
     ''' and right shuttle counts, white-shuttle tier). Then come the shuttle numbers as UInt16,
     ''' left then right, and the two stop positions. After that come 0, 2 or 6 bytes of
     ''' white-shuttle numbers depending on the tier, and finally one byte per shuttle per box,
-    ''' left boxes first. The lists are added to rather than replaced.
+    ''' left boxes first. The lists are emptied first, so they hold only this file's values.
     ''' </summary>
     Private Sub Read()
         Using fs As FileStream = File.Open(FilePath, FileMode.Open, FileAccess.Read)
+            LeftHaribans.Clear()
+            RightHaribans.Clear()
+            LeftHibakoDatas.Clear()
+            RightHibakoDatas.Clear()
 
             ' ReadByte returns -1 at end of file. A header cut short fails when that value is
             ' stored in a Byte property, and is reported as a format error.
@@ -211,8 +214,8 @@ Public Class HibakoData
             '読み込むバイト数を計算
             Dim byteNum As Integer = 2 * LeftHariNum + 2 * RightHariNum '杼番
             byteNum += 2 + 2 '針位置
-            byteNum += LeftHibakoNum * LeftHariNum
-            byteNum += RightHibakoNum * RightHariNum
+            byteNum += CInt(LeftHibakoNum) * LeftHariNum
+            byteNum += CInt(RightHibakoNum) * RightHariNum
             If HakuNum = HakuNum.IchidanHaku Then
                 byteNum += 2
             ElseIf HakuNum = HakuNum.NidanHaku Then
@@ -296,9 +299,9 @@ Public Class HibakoData
         If LeftHibakoDatas.Count < 1 Then
             Throw New CGSIIException("杼箱データが設定されていません。")
         End If
-        ' FileMode.Create truncates an existing file before the bytes are built. An exception
-        ' below, such as from a list shorter than its count, leaves the file empty.
-        Using fs As FileStream = File.Open(filePath, FileMode.Create, FileAccess.Write)
+        ' The bytes are built in memory and the file is replaced only once they are complete. An
+        ' exception below, such as from a list shorter than its count, leaves the file as it was.
+        Using fs As New MemoryStream
             Try
                 'ファイルに書き込むbyte列の長さを算出
                 If KoukanType = KoukanType.OneSide Then
@@ -310,8 +313,8 @@ Public Class HibakoData
                 Dim byteNum As Integer = 1 + 1 + 1 + 1 + 1 + 1 + 1 '設定タイプ、交換タイプ、左杼箱数、右杼箱数、左杼数、右杼数、白杼の段数
                 byteNum += 2 * LeftHariNum + 2 * RightHariNum '杼番
                 byteNum += 2 + 2 '針位置
-                byteNum += LeftHibakoNum * LeftHariNum
-                byteNum += RightHibakoNum * RightHariNum
+                byteNum += CInt(LeftHibakoNum) * LeftHariNum
+                byteNum += CInt(RightHibakoNum) * RightHariNum
                 If HakuNum = HakuNum.IchidanHaku Then
                     byteNum += 2
                 ElseIf HakuNum = HakuNum.NidanHaku Then
@@ -396,6 +399,7 @@ Public Class HibakoData
                 Next
 
                 fs.Write(bytes, 0, byteNum)
+                File.WriteAllBytes(filePath, fs.ToArray())
 
                 ' Recorded only after the whole file has been written.
                 Me.FilePath = filePath

@@ -109,8 +109,8 @@ Public Class RecordIndex : Implements ICloneable
 	''' <returns>2つのオブジェクトが等しい場合はtrue、そうでない場合はfalse。</returns>
 	Public Overrides Function Equals(ByVal obj As Object) As Boolean
 
-		' An obj of another type makes CType throw, and Nothing makes the first comparison throw.
-		Dim targetObj As RecordIndex = CType(obj, RecordIndex)
+		Dim targetObj As RecordIndex = TryCast(obj, RecordIndex)
+		If targetObj Is Nothing Then Return False
 
 		' All six fields count, including RecordSerialNum and ReserveBytes.
 		If Not (Me.RecordSerialNum = targetObj.RecordSerialNum) Then Return False

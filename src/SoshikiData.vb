@@ -137,9 +137,10 @@ Public Class SoshikiData : Implements ICloneable
 
 		' パスを保存する設定になっている場合は、組織ファイル保存ディレクトリパスとして設定ファイルに保存する
 		If CGSIISettings.LastSoshikiDirPathMode(True) = True Then
-			' This runs only after a successful load. The path needs a backslash; without one,
-			' LastIndexOf returns -1 and Substring throws.
+			' This runs only after a successful load. A path with no backslash names no folder, and
+			' the one already saved is kept.
 			Dim dirPathLastIndex = filePath.LastIndexOf("\")
+			If dirPathLastIndex < 0 Then Return
 			Dim dirPath = filePath.Substring(0, dirPathLastIndex)
 			CGSIISettings.SoshikiDirPath(True) = dirPath
 		End If
@@ -221,7 +222,8 @@ Public Class SoshikiData : Implements ICloneable
 	''' <param name="obj">対象とする別のオブジェクト。</param>
 	''' <returns>2つのオブジェクトが等しい場合はtrue、そうでない場合はfalse。</returns>
 	Public Overrides Function Equals(ByVal obj As Object) As Boolean
-		Dim targetObj As SoshikiData = CType(obj, SoshikiData)
+		Dim targetObj As SoshikiData = TryCast(obj, SoshikiData)
+		If targetObj Is Nothing Then Return False
 
 		' Only FilePath, size and def are compared, so the same grid under different DX, DY counts
 		' as equal.

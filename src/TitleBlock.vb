@@ -181,7 +181,8 @@ Public Class TitleBlock
     ''' whose name was set without the padding.
     ''' </summary>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Dim other As TitleBlock = CType(obj, TitleBlock)
+        Dim other As TitleBlock = TryCast(obj, TitleBlock)
+        If other Is Nothing Then Return False
         If Not Me.GaraName.Equals(other.GaraName) Then Return False
         If Not Me.UserData.Equals(other.UserData) Then Return False
         If Me.FileNum <> other.FileNum Then Return False

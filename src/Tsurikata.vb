@@ -21,13 +21,14 @@ Public Class Tsurikata
     End Sub
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        ' The clone holds the same list instance, so a change to one list shows in both. HariNum
-        ' is recounted, so a value set apart from the list is lost.
-        Return New Tsurikata(Me.KinouID, Me.TsurijunData)
+        ' The clone holds its own copy of the list. HariNum is recounted, so a value set apart from
+        ' the list is lost.
+        Return New Tsurikata(Me.KinouID, New List(Of UShort)(Me.TsurijunData))
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Dim other As Tsurikata = CType(obj, Tsurikata)
+        Dim other As Tsurikata = TryCast(obj, Tsurikata)
+        If other Is Nothing Then Return False
         If Me.KinouID <> other.KinouID Then Return False
         ' HariNum is settable apart from the list, so it is compared on its own.
         If Me.HariNum <> other.HariNum Then Return False

@@ -73,6 +73,11 @@ Public Class CGSIITests
         Assert.True(read.CheckRecordSerialNumContinuity())
         Assert.True(read.CheckRenbanContinuity())
         Assert.True(read.CheckRecordIndex())
+
+        ' 索引を作れずに書き込みに失敗しても、既存のファイルは残る
+        design.DataRecords(99).RecordSerialNum = 1000
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() design.Write(InDir("a.CGS"), False))
+        Assert.Equal(110 + 104 * 102 + 16, New FileInfo(InDir("a.CGS")).Length)
     End Sub
 
     <Fact>
@@ -364,6 +369,7 @@ Public Class CGSIITests
 
         Dim copy As CGSII = CType(read.Clone(), CGSII)
         Assert.True(read.Equals(copy))
+        Assert.False(read.Equals(Nothing))
         copy.DataRecords(0).Data(0) = 1
         copy.DataRecords(0).ControlByte.IsEOD = True
         Assert.Equal(0, read.DataRecords(0).Data(0))

@@ -15,6 +15,8 @@ Public Class FormatTests
         Dim read As New TitleBlock(bytes)
         Assert.Equal(bytes, read.GetBytes())
         Assert.Equal({70000UI, 12UI}, {read.EndRecSerialNum, CUInt(read.RetsuNum)})
+        Assert.False(read.Equals(Nothing))
+        Assert.False(read.Equals(bytes))
         AssertCgsError(CGSIIException.CGSE_TITLE_DIFFERSIZE, Sub() read.Read(New Byte(96) {}))
     End Sub
 
@@ -23,6 +25,7 @@ Public Class FormatTests
         Dim index As New RecordIndex() With {.RecordSerialNum = 100000, .Koshiban = 70000, .Renban = 3, .Hiban = 4, .Iroban = 300, .ReserveBytes = 7}
         Dim read As New RecordIndex(index.GetBytes())
         Assert.True(index.Equals(read))
+        Assert.False(index.Equals(Nothing))
         AssertCgsError(CGSIIException.CGSE_RECORDINDEX_DIFFERSIZE, Sub() read.Read(New Byte(14) {}))
     End Sub
 
@@ -55,6 +58,7 @@ Public Class FormatTests
 
         Dim copy As DataRecord = CType(rec.Clone(), DataRecord)
         Assert.True(rec.Equals(copy))
+        Assert.False(rec.Equals(Nothing))
         copy.Data(1) = 0
         Assert.True(rec.GetBit(9))
         Assert.False(rec.Equals(copy))

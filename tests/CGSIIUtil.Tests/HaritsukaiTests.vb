@@ -10,6 +10,7 @@ Public Class HaritsukaiTests
         h.SetKinouIDRange(h.MonID, 1, 700)
         h.SetKinouID(h.MakitoriStopID, 703US)
         h.SetKinouID(h.ShokkiStopID, 705US, 706US)
+        h.TsurikataList.Add(New Tsurikata(h.MonID, New List(Of UShort)))
         h.TsurikataList.Add(New Tsurikata(h.ShokkiStopID, New List(Of UShort) From {2, 1}))
         h.Write(InDir("a.EF1"))
 
@@ -18,6 +19,19 @@ Public Class HaritsukaiTests
         Assert.Equal({703US, 705US}, {read.MakitoriStopHariban, read.ShokkiStopHariban})
         Assert.Equal(h.TsurikataList, read.TsurikataList)
         Assert.Equal({706US, 705US}, read.GetHaribans(h.ShokkiStopID))
+        read.Read(InDir("a.EF1"))
+        Assert.Equal(h.TsurikataList, read.TsurikataList)
+        Dim copy As HaritsukaiData = CType(read.Clone(), HaritsukaiData)
+        Assert.Equal(h.TsurikataList, copy.TsurikataList)
+        copy.TsurikataList(1).TsurijunData.Add(3)
+        Assert.Equal(h.TsurikataList, read.TsurikataList)
+        Assert.False(h.Equals(Nothing))
+        Assert.True(New HaritsukaiData().Equals(New HaritsukaiData()))
+
+        ' 件数より短い吊方で書き込みに失敗しても、既存のファイルは残る
+        read.TsurikataList.Insert(0, New Tsurikata With {.HariNum = 1})
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() read.Write(InDir("a.EF1")))
+        Assert.Equal(h.TsurikataList, New HaritsukaiData(InDir("a.EF1")).TsurikataList)
         Assert.Equal(CGSIIException.CGSE_HARITSUKAI_INVALID_EXTENSION,
                      Assert.Throws(Of CGSIIException)(Function() New HaritsukaiData(InDir("a.CGS"))).Message)
     End Sub

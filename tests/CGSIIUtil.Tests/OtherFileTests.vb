@@ -31,6 +31,18 @@ Public Class OtherFileTests
         Assert.Equal({0US, 300US}, read.RightHaribans)
         Assert.Equal({5US, 6US}, {read.ShirobariHariban, read.AkabariHariban})
         Assert.Equal({False, True}, read.RightHibakoDatas(0))
+        read.Read(InDir("a.CHG"))
+        Assert.Equal({0US, 0US, 0US, 104US}, read.LeftHaribans)
+        Assert.Empty(read.RightHibakoDatas)
+
+        ' 片側の杼箱数 x 杼数が255を超えても読み書きでき、書き込みに失敗しても既存のファイルは残る
+        Dim large As New HibakoData(KoukanType.BothSide, 16, 16, 16, 16)
+        large.RightHibakoDatas(15)(15) = True
+        large.Write(InDir("b.CHG"))
+        Assert.True(New HibakoData(InDir("b.CHG")).RightHibakoDatas(15)(15))
+        large.RightHaribans.RemoveAt(0)
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() large.Write(InDir("b.CHG")))
+        Assert.Equal(7 + 64 + 4 + 512, New FileInfo(InDir("b.CHG")).Length)
     End Sub
 
     <Fact>
@@ -58,6 +70,7 @@ Public Class OtherFileTests
         Dim read As New SoshikiData(InDir("a.FB"))
         Assert.True(soshiki.Equals(read))
         Assert.Equal(1, read.GetValue(3, 0))
+        Assert.False(read.Equals(Nothing))
 
         AssertCgsError(CGSIIException.CGSE_SOSHIKI_SLIDEVALUE, Sub() read.DX = 5)
         AssertCgsError(CGSIIException.CGSE_SOSHIKI_OUTOFRANGE, Sub() read.GetValue(5, 0))
@@ -133,5 +146,17 @@ Public Class OtherFileTests
         CGSIISettings.CGSIIDirPath = "kept"
         Assert.NotNull(New CGSII(InDir("a.CGS")))
         Assert.Equal("kept", CGSIISettings.CGSIIDirPath)
+
+        ' フォルダを含まないファイル名で読んでも失敗せず、記録済みのフォルダはそのまま
+        Dim currentDir As String = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(Dir)
+        Try
+            Assert.NotNull(New HibakoData("a.CHG"))
+            Assert.NotNull(New SoshikiData("a.FB"))
+            Assert.NotNull(New HaritsukaiData("a.EF1"))
+        Finally
+            Directory.SetCurrentDirectory(currentDir)
+        End Try
+        Assert.Equal({Dir, Dir, Dir}, {CGSIISettings.HaritsukaiDirPath, CGSIISettings.HibakoDirPath, CGSIISettings.SoshikiDirPath})
     End Sub
 End Class
