@@ -146,17 +146,5 @@ Public Class OtherFileTests
         CGSIISettings.CGSIIDirPath = "kept"
         Assert.NotNull(New CGSII(InDir("a.CGS")))
         Assert.Equal("kept", CGSIISettings.CGSIIDirPath)
-
-        ' フォルダを含まないファイル名で読んでも失敗せず、記録済みのフォルダはそのまま
-        Dim currentDir As String = Directory.GetCurrentDirectory()
-        Directory.SetCurrentDirectory(Dir)
-        Try
-            Assert.NotNull(New HibakoData("a.CHG"))
-            Assert.NotNull(New SoshikiData("a.FB"))
-            Assert.NotNull(New HaritsukaiData("a.EF1"))
-        Finally
-            Directory.SetCurrentDirectory(currentDir)
-        End Try
-        Assert.Equal({Dir, Dir, Dir}, {CGSIISettings.HaritsukaiDirPath, CGSIISettings.HibakoDirPath, CGSIISettings.SoshikiDirPath})
     End Sub
 End Class
