@@ -564,10 +564,10 @@ Public Class CGSII
                     Me.ExtDataTypeNum = BitConverter.ToUInt16(readBytes, 10)
 
                     'タイトルブロック
-                    ReDim readBytes(97)
-                    ' The title block is fixed at 98 bytes, so records start at offset 110. That
-                    ' is the 110 used in every RecIndexOffset calculation.
-                    fs.Read(readBytes, 0, 98)
+                    ReDim readBytes(TitleBlock.TITLEBLOCK_SIZE - 1)
+                    ' The title block is fixed at 98 bytes, so records start at offset 110
+                    ' (HEADER_SIZE + TITLEBLOCK_SIZE), the base of every RecIndexOffset calculation.
+                    fs.Read(readBytes, 0, TitleBlock.TITLEBLOCK_SIZE)
 
                     Me.Title = New TitleBlock(readBytes)
 
@@ -639,7 +639,7 @@ Public Class CGSII
                         ElseIf isContinueEocOldFile Then
                             '開始レコードシリアル番号の確認
                             If rec.RecordSerialNum <> Me.Title.StartRecSerialNum Then
-                                problem = problem Or 16
+                                problem = problem Or ProblemType.StartSerialNum
                             End If
 
                             isContinueEocOldFile = False
@@ -652,7 +652,7 @@ Public Class CGSII
                         ' prevSerialNum starts at 0, so the first record must carry serial 1 or
                         ' bit 65536 is set. A gap only sets the bit, and reading continues.
                         If rec.RecordSerialNum <> prevSerialNum + 1 Then
-                            problem = problem Or 65536  'RecSerial不連続
+                            problem = problem Or ProblemType.RecSerialNumContinuity  'RecSerial不連続
                         End If
                         prevSerialNum = rec.RecordSerialNum
 
@@ -663,7 +663,7 @@ Public Class CGSII
                             ' 1. Any other renban must follow the previous record that is neither
                             ' OTR nor DLT, even across a koshi boundary.
                             If rec.Renban > 1 AndAlso rec.Renban <> prevRenban + 1 Then
-                                problem = problem Or 262144 '連番不連続
+                                problem = problem Or ProblemType.RenbanContinuity '連番不連続
                             End If
                             prevRenban = rec.Renban
                             ' A falling koshiban is fatal here, unlike serial and renban gaps,
@@ -721,10 +721,10 @@ Public Class CGSII
 
                     'レコードインデックス
                     Me.RecordIndexes.Clear()
-                    ReDim readBytes(15)
+                    ReDim readBytes(RecordIndex.RECORDINDEX_SIZE - 1)
                     ' Bytes that do not fill a whole 16-byte entry at the end of the file are
                     ' ignored.
-                    While fs.Read(readBytes, 0, 16) = 16
+                    While fs.Read(readBytes, 0, RecordIndex.RECORDINDEX_SIZE) = RecordIndex.RECORDINDEX_SIZE
                         Dim ri As New RecordIndex(readBytes)
                         Me.RecordIndexes.Add(ri)
 
@@ -751,45 +751,45 @@ Public Class CGSII
         ' data, fails here instead.
         If CheckTitleBlock() = False Then
             If Me.IsTrueExtDataTypeNum = False Then
-                problem = problem Or 1
+                problem = problem Or ProblemType.ExtDataTypeNum
             End If
 
             If Me.IsTrueFileNum = False Then
-                problem = problem Or 2
+                problem = problem Or ProblemType.FileNum
             End If
             If Me.IsTrueFileSerialNum = False Then
-                problem = problem Or 4
+                problem = problem Or ProblemType.FileSerialNum
             End If
             If Me.IsTrueEOFFlg = False Then
-                problem = problem Or 8
+                problem = problem Or ProblemType.EOFFlg
             End If
 
             If Me.IsTrueFileIndexOffset = False Then
-                problem = problem Or 128
+                problem = problem Or ProblemType.FileIndexOffset
             End If
             If Me.IsTrueStartRecSerialNum = False Then
-                problem = problem Or 16
+                problem = problem Or ProblemType.StartSerialNum
             End If
             If Me.IsTrueEndRecSerialNum = False Then
-                problem = problem Or 32
+                problem = problem Or ProblemType.EndSerialNum
             End If
             If Me.IsTrueRecIndexOffset = False Then
-                problem = problem Or 64
+                problem = problem Or ProblemType.RecordIndexOffset
             End If
             If Me.IsTrueHariNum = False Then
-                problem = problem Or 256
+                problem = problem Or ProblemType.HariNum
             End If
             If Me.IsTrueGyouNum = False Then
-                problem = problem Or 512
+                problem = problem Or ProblemType.GyouNum
             End If
             If Me.IsTrueRetsuNum = False Then
-                problem = problem Or 1024
+                problem = problem Or ProblemType.RetsuNum
             End If
             If Me.IsTrueStdDataByteNum = False Then
-                problem = problem Or 2048
+                problem = problem Or ProblemType.StdDataByteNum
             End If
             If Me.IsTrueExtByteNum = False Then
-                problem = problem Or 4096
+                problem = problem Or ProblemType.ExtByteNum
             End If
         End If
 
@@ -845,8 +845,8 @@ Public Class CGSII
                     Me.ExtDataTypeNum = BitConverter.ToUInt16(readBytes, 10)
 
                     'タイトルブロック
-                    ReDim readBytes(97)
-                    fs.Read(readBytes, 0, 98)
+                    ReDim readBytes(TitleBlock.TITLEBLOCK_SIZE - 1)
+                    fs.Read(readBytes, 0, TitleBlock.TITLEBLOCK_SIZE)
 
                     Me.Title = New TitleBlock(readBytes)
                     Dim recordByteNum As UInt16 = Me.Title.RecordByteNum
@@ -903,8 +903,8 @@ Public Class CGSII
 
                     'レコードインデックス
                     Me.RecordIndexes.Clear()
-                    ReDim readBytes(15)
-                    While fs.Read(readBytes, 0, 16) = 16
+                    ReDim readBytes(RecordIndex.RECORDINDEX_SIZE - 1)
+                    While fs.Read(readBytes, 0, RecordIndex.RECORDINDEX_SIZE) = RecordIndex.RECORDINDEX_SIZE
                         Dim ri As New RecordIndex(readBytes)
                         Me.RecordIndexes.Add(ri)
 
@@ -1052,7 +1052,7 @@ Public Class CGSII
 
         If hasIndex Then
             'レコードインデックス位置=ヘッダ(12)+タイトルブロック(98)+レコードバイト数*データ数
-            Me.Title.RecIndexOffset = 110 + Me.Title.RecordByteNum * Me.Title.EndRecSerialNum
+            Me.Title.RecIndexOffset = HEADER_SIZE + TitleBlock.TITLEBLOCK_SIZE + Me.Title.RecordByteNum * Me.Title.EndRecSerialNum
         Else
             Me.Title.RecIndexOffset = 0
         End If
@@ -2090,7 +2090,7 @@ Public Class CGSII
             Return False
         ElseIf Me.Title.RecIndexOffset = 0 AndAlso Me.RecordIndexes.Count > 0 Then
             Return False
-        ElseIf Me.Title.RecIndexOffset <> 110 + Me.Title.RecordByteNum * Me.DataRecords.Count Then
+        ElseIf Me.Title.RecIndexOffset <> HEADER_SIZE + TitleBlock.TITLEBLOCK_SIZE + Me.Title.RecordByteNum * Me.DataRecords.Count Then
             Return False
         End If
 
@@ -2163,7 +2163,7 @@ Public Class CGSII
         Else
             If Me.Title.RecIndexOffset = 0 AndAlso Me.RecordIndexes.Count > 0 Then
                 errIndexList.Add(-2)
-            ElseIf Me.Title.RecIndexOffset <> 110 + Me.Title.RecordByteNum * Me.DataRecords.Count Then
+            ElseIf Me.Title.RecIndexOffset <> HEADER_SIZE + TitleBlock.TITLEBLOCK_SIZE + Me.Title.RecordByteNum * Me.DataRecords.Count Then
                 errIndexList.Add(-3)
             End If
 
@@ -2465,7 +2465,7 @@ Public Class CGSII
         'レコードインデックス
         If Me.RecordIndexes.Count > 0 Then
             'レコードインデックス位置
-            If Me.Title.RecIndexOffset <> 110 + Me.Title.RecordByteNum * Me.DataRecords.Count Then
+            If Me.Title.RecIndexOffset <> HEADER_SIZE + TitleBlock.TITLEBLOCK_SIZE + Me.Title.RecordByteNum * Me.DataRecords.Count Then
                 Me.IsTrueRecIndexOffset = False
                 CheckTitleBlock = False
             Else
@@ -2535,7 +2535,7 @@ Public Class CGSII
         ' The same setting also decides whether Write emits the index, so the offset matches the
         ' written file.
         If CGSIISettings.GetBoolean(CGSIISettings.SaveFlags.WritesRecordIndex) Then
-            Me.Title.RecIndexOffset = 110 + Me.Title.RecordByteNum * Me.DataRecords.Count
+            Me.Title.RecIndexOffset = HEADER_SIZE + TitleBlock.TITLEBLOCK_SIZE + Me.Title.RecordByteNum * Me.DataRecords.Count
         Else
             Me.Title.RecIndexOffset = 0
         End If
