@@ -557,7 +557,7 @@ Public Class CGSII
                     ' Only the first 5 of the 10 signature characters are checked, so the rest may
                     ' differ.
                     If Me.CgsSign.Substring(0, 5) <> "CGSII" Then
-                        Throw New CGSIIException("CGSII表記が既定のものと異なります。")
+                        Throw New CGSIIException(CGSIIException.CGSE_CGSII_CGSSIGN)
                     End If
 
                     '拡張データ形式
@@ -574,7 +574,7 @@ Public Class CGSII
                     ' Only FileNum above 1 is rejected here. FileNum 1 passes and is reported
                     ' later by CheckTitleBlock as bit 2.
                     If Me.Title.FileNum > 1 Then
-                        Throw New CGSIIException("分割ファイルモードのファイルには対応していません。")
+                        Throw New CGSIIException(CGSIIException.CGSE_SPLIT_FILE_MODE)
                     End If
 
                     Dim recordByteNum As UInt16 = Me.Title.RecordByteNum
@@ -669,7 +669,7 @@ Public Class CGSII
                             ' A falling koshiban is fatal here, unlike serial and renban gaps,
                             ' which only set bits.
                             If rec.Koshiban < prevKoshiban Then
-                                Throw New CGSIIException("越番が昇順になっていない箇所があります。")
+                                Throw New CGSIIException(CGSIIException.CGSE_CGSII_KOSHIBANDECREASE)
                             ElseIf rec.Koshiban > prevKoshiban Then
                                 prevKoshiban = rec.Koshiban
 
@@ -716,7 +716,7 @@ Public Class CGSII
                             End If
                         End If
 
-                        Throw New CGSIIException("データの終了位置が不明です。 (" & eocProblem.ToString("000000") & ")")
+                        Throw New CGSIIException(CGSIIException.CGSE_CGSII_UNCLEAREOC & " (" & eocProblem.ToString("000000") & ")")
                     End If
 
                     'レコードインデックス
@@ -801,7 +801,7 @@ Public Class CGSII
         ' The extension test is case-insensitive. A path shorter than four characters makes
         ' Substring throw ArgumentOutOfRangeException rather than CGSIIException.
         If filePath.Substring(filePath.Length - 4, 4).ToUpper <> ".CGS" Then
-            Throw New CGSIIException("拡張子がCGSIIファイルのものと異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_INVALID_EXTENSION)
         End If
 
         ' Read keeps the full path. ReadForce keeps the path exactly as it was given.
@@ -838,7 +838,7 @@ Public Class CGSII
                     'シグネチャ
                     Me.CgsSign = Encoding.ASCII.GetString(readBytes, 0, 10)
                     If Me.CgsSign.Substring(0, 5) <> "CGSII" Then
-                        Throw New CGSIIException("CGSII表記が既定のものと異なります。")
+                        Throw New CGSIIException(CGSIIException.CGSE_CGSII_CGSSIGN)
                     End If
 
                     '拡張データ形式
@@ -927,7 +927,7 @@ Public Class CGSII
     Public Sub ReadForce(ByVal filePath As String)
 
         If Path.GetExtension(filePath).ToUpper <> ".CGS" Then
-            Throw New CGSIIException("拡張子がCGSIIファイルのものと異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_INVALID_EXTENSION)
         End If
 
         Me.FilePath = filePath
@@ -940,7 +940,7 @@ Public Class CGSII
     Public Sub Write(ByVal filePath As String, Optional ByVal correctsData As Boolean = True)
 
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' The bytes are gathered in memory and the file is replaced only once they are complete. An
@@ -1018,7 +1018,7 @@ Public Class CGSII
             Throw New CGSIIException
         End If
         If LBound(hibanArray) <> 0 OrElse UBound(hibanArray) <> monNumPerOneKoshi - 1 Then
-            Throw New CGSIIException("配列の範囲が異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_ARRAYRANGE)
         End If
 
         ' The trailing space pads the signature to the 10 bytes that GetHeaderBytes copies.
@@ -1130,7 +1130,7 @@ Public Class CGSII
                       ByVal koshiNum As Integer, ByVal monNumPerOneKoshi As Integer, _
                       Optional ByVal hasIndex As Boolean = False)
         If IsNothing(jacTableData) Then
-            Throw New CGSIIException("テーブルデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLEDATA_NULL)
         End If
 
         Create(jacTableData.JacType, jacTableData.HariNum, jacTableData.GyouNum, jacTableData.RetsuNum, _
@@ -1144,7 +1144,7 @@ Public Class CGSII
                        ByVal hibanArray As Byte(), _
                       Optional ByVal hasIndex As Boolean = False)
         If IsNothing(jacTableData) Then
-            Throw New CGSIIException("テーブルデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLEDATA_NULL)
         End If
 
         Create(jacTableData.JacType, jacTableData.HariNum, jacTableData.GyouNum, jacTableData.RetsuNum, _
@@ -1269,7 +1269,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function GetStopPositions(ByVal stopHariban As UInt16) As List(Of UInteger)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim positions As New List(Of UInteger)
@@ -1292,7 +1292,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function GetDataRecordsFromSerialNum(ByVal serialNum As UInteger) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' Serials are not required to be unique, so the result may hold several records or none.
@@ -1307,7 +1307,7 @@ Public Class CGSII
     ''' <remarks>DLTレコードを含む</remarks>
     Public Function GetDataRecordsFromKoshiban(ByVal koshiban As UInteger) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Return Me.DataRecords.FindAll(Function([record] As DataRecord) [record].Koshiban = koshiban)
@@ -1316,7 +1316,7 @@ Public Class CGSII
     Public Function GetDataRecordsFromKoshiban(ByVal startKoshiban As UInteger, ByVal endKoshiban As UInteger, _
                                                Optional ByVal koshibanCondition As KoshibanCondition = KoshibanCondition.All) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' Parity is taken on Koshiban, so koshiban 0 counts as even. Both range ends are
@@ -1346,7 +1346,7 @@ Public Class CGSII
         ' No control-byte filter is applied, so OTR and DLT records with a matching renban are
         ' returned too.
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1363,7 +1363,7 @@ Public Class CGSII
                                              ByVal endKoshiban As UInteger, _
                                              Optional ByVal koshibanCondition As KoshibanCondition = KoshibanCondition.All) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1394,7 +1394,7 @@ Public Class CGSII
         ' No control-byte filter is applied, so OTR and DLT records with a matching hiban are
         ' returned too.
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1411,7 +1411,7 @@ Public Class CGSII
                                             ByVal endKoshiban As UInteger, _
                                             Optional ByVal koshibanCondition As KoshibanCondition = KoshibanCondition.All) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1442,7 +1442,7 @@ Public Class CGSII
         ' No control-byte filter is applied, so OTR and DLT records with a matching iroban are
         ' returned too.
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1459,7 +1459,7 @@ Public Class CGSII
                                              ByVal endKoshiban As UInteger, _
                                              Optional ByVal koshibanCondition As KoshibanCondition = KoshibanCondition.All) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         If koshibanCondition = KoshibanCondition.Odd Then
@@ -1487,7 +1487,7 @@ Public Class CGSII
     ''' <remarks>DLTレコードを含む</remarks>
     Public Function GetDataRecordsFromHibako(ByVal hibako As Byte) As List(Of DataRecord)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Return DataRecords.FindAll(Function([record] As DataRecord) [record].Hibako = hibako)
@@ -1545,7 +1545,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub CopyKoukanData(ByVal srcIndex As Integer, ByVal dstIndex As Integer)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim bitMask() As Byte = Me.Haritsukai.GetKoukanBitMask()
@@ -1556,7 +1556,7 @@ Public Class CGSII
     Public Sub CopyKoukanData(ByVal srcIndex As Integer, ByVal dstIndex As Integer, _
                               ByVal koukanLeftID As Byte, ByVal koukanRightID As Byte)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim bitMask() As Byte = Me.Haritsukai.GetKoukanBitMask(koukanLeftID, koukanRightID)
@@ -1572,7 +1572,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub SlideKoukan(ByVal slideVal As Integer, ByRef haribans As List(Of UInt16))
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim recordNum As Integer = Me.DataRecords.Count
@@ -1619,7 +1619,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub SlideKoukan(ByVal slideVal As Integer, ByVal ParamArray rangeHaribans() As UInt16)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim recordNum As Integer = Me.DataRecords.Count
@@ -1682,7 +1682,7 @@ Public Class CGSII
         ' The shift positions are the left haribans followed by the right haribans.
         ' LeftHibakoDatas must have at least one entry.
         If hibako Is Nothing OrElse hibako.LeftHibakoDatas.Count < 1 Then
-            Throw New CGSIIException("杼箱データが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_HIBAKO_NULL)
         End If
 
         Dim haribans As New List(Of UInt16)
@@ -1706,7 +1706,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function GetHibansNum(ByVal hiban As Byte) As Integer
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' The count includes OTR and DLT records, since GetDataRecordsFromHiban does not filter
@@ -1725,7 +1725,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function GetIrobansNum(ByVal iroban As UInt16) As Integer
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim records As List(Of DataRecord) = GetDataRecordsFromIroban(iroban)
@@ -1744,7 +1744,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckRecordSerialNumContinuity() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim prevSerialNum As UInteger = 0
@@ -1763,7 +1763,7 @@ Public Class CGSII
     End Function
     Public Function CheckRecordSerialNumContinuity(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -1792,7 +1792,7 @@ Public Class CGSII
     ''' <remarks>DLT除く</remarks>
     Public Function CheckKoshibanContinuity() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim prevKoshiban As UInteger = 0
@@ -1824,7 +1824,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckKoshibanContinuity(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -1860,7 +1860,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckKoshibanAskOrder() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim prevKoshiban As UInteger = 0
@@ -1886,7 +1886,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckKoshibanAskOrder(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -1918,7 +1918,7 @@ Public Class CGSII
     ''' <remarks>DLT除く</remarks>
     Public Function CheckMultipleHiban() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim hiban As Byte = 0
@@ -1958,7 +1958,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckMultipleHiban(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -2002,7 +2002,7 @@ Public Class CGSII
     ''' <remarks>DLT除く</remarks>
     Public Function CheckRenbanContinuity() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim prevKoshiban As UInteger = 0
@@ -2037,7 +2037,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckRenbanContinuity(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -2076,7 +2076,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckRecordIndex() As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
 
@@ -2145,7 +2145,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Function CheckRecordIndex(ByRef errIndexList As List(Of Integer)) As Boolean
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         errIndexList = New List(Of Integer)
@@ -2230,7 +2230,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub ReCreateRecordSerialNum()
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' Numbering follows list order and includes OTR and DLT records.
@@ -2245,7 +2245,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub RecreateRenban()
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim renban As Byte = 1
@@ -2274,7 +2274,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub ResetEoc()
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' EOC is cleared on every record and set on the last list entry, whatever that entry's
@@ -2298,7 +2298,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub RenumberKoshiban(Optional ByVal startKoshiban As UInteger = 1)
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' Renumbering works on a copy so that the comparison with preKoshiban always sees the
@@ -2363,7 +2363,7 @@ Public Class CGSII
     ''' <remarks></remarks>
     Public Sub CreateRecordIndex()
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Me.RecordIndexes.Clear()
@@ -2555,7 +2555,7 @@ Public Class CGSII
         ' CgsSign must encode to at least 10 ASCII bytes, or the copy loop throws
         ' IndexOutOfRangeException. Only the first 10 bytes are written.
         If Me.CgsSign = Nothing Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         Dim headerBytes(CGSII.HEADER_SIZE - 1) As Byte
@@ -2957,7 +2957,7 @@ Public Class CGSII
                                              Optional ByVal isAscending As Boolean = True _
                                              ) As List(Of List(Of Byte))
         If Me.DataRecords.Count < 1 Then
-            Throw New CGSIIException("CGSIIデータが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
         ' Lists are sized from TableData.HariNum, so TableData must be set. dispHaribans holds

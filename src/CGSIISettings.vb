@@ -364,7 +364,7 @@ Public Module CGSIISettings
                 ' foreign tags is rejected just like an empty one. Keys absent from an accepted
                 ' file keep their defaults.
                 If numOfProperties = 0 Then
-                    Throw New CGSIIException("CGSII設定ファイルのフォーマットが異なります。")
+                    Throw New CGSIIException(CGSIIException.CGSE_SETTINGS_FORMAT)
                 End If
             End Using
             Return True

@@ -25,7 +25,7 @@ Public Class FuzokubariData
     Try
       '拡張子のチェック
       If filePath.Substring(filePath.Length - 4, 4).ToUpper <> ".FKD" Then
-        Throw New CGSIIException("拡張子が付属針ファイルのものと異なります。")
+        Throw New CGSIIException(CGSIIException.CGSE_FUZOKUBARI_INVALID_EXTENSION)
       End If
 
       Using fs As FileStream = File.Open(filePath, _

@@ -363,7 +363,7 @@ Public Class HaritsukaiData
         ' The three characters before the last one must be ".EF" in any case, so the extension is
         ' four characters long. A path shorter than four characters throws from Substring.
         If Not filePath.Substring(filePath.Length - 4, 3).ToUpper = ".EF" Then
-            Throw New CGSIIException("拡張子が針使いファイルのものと異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALID_EXTENSION)
         End If
         Init()
 
@@ -1181,7 +1181,7 @@ setColor:
         Next
 
         ' The flag turns True once any needle matches. If none does, the call throws.
-        If Not invalidMonID Then Throw New CGSIIException("指定した機能番号は針使いデータに存在しません。")
+        If Not invalidMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function
@@ -1229,7 +1229,7 @@ setColor:
             End If
         Next
 
-        If Not invalidMonID Then Throw New CGSIIException("指定した機能番号は針使いデータに存在しません。")
+        If Not invalidMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function
@@ -1267,7 +1267,7 @@ setColor:
         Next
 
         ' This throws only when neither ID appears on any needle.
-        If Not invalidID Then Throw New CGSIIException("指定した機能番号は針使いデータに存在しません。")
+        If Not invalidID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function

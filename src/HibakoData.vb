@@ -148,7 +148,7 @@ Public Class HibakoData
     Public Sub Read(ByVal filePath As String)
         '拡張子チェック
         If filePath.Substring(filePath.Length - 4, 4).ToUpper <> ".CHG" Then
-            Throw New CGSIIException("拡張子が杼箱ファイルのものと異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_HIBAKO_INVALID_EXTENSION)
         End If
 
         ' Set before the private Read, which opens whatever FilePath holds. If reading fails,
@@ -208,7 +208,7 @@ Public Class HibakoData
                         HakuNum = HakuNum.UnUsed
                 End Select
             Catch ex As Exception
-                Throw New CGSIIException("杼箱ファイルのフォーマットが正しくありません。")
+                Throw New CGSIIException(CGSIIException.CGSE_HIBAKO_FORMAT)
             End Try
 
             '読み込むバイト数を計算
@@ -227,7 +227,7 @@ Public Class HibakoData
             ' A short read is treated as a damaged file. Bytes beyond byteNum are never read
             ' or checked.
             If fs.Read(bytes, 0, byteNum) < byteNum Then
-                Throw New CGSIIException("杼箱ファイルのフォーマットが正しくありません。")
+                Throw New CGSIIException(CGSIIException.CGSE_HIBAKO_FORMAT)
             End If
 
             '杼番を設定
@@ -297,7 +297,7 @@ Public Class HibakoData
     Public Sub Write(ByVal filePath As String)
         ' Only the left side is checked, so even a one-sided loom needs at least one left box.
         If LeftHibakoDatas.Count < 1 Then
-            Throw New CGSIIException("杼箱データが設定されていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_HIBAKO_NULL)
         End If
         ' The bytes are built in memory and the file is replaced only once they are complete. An
         ' exception below, such as from a list shorter than its count, leaves the file as it was.

@@ -165,7 +165,7 @@ Public Class JacTable
                             Dim words As String() = line.Split(","c)
 
                             If words.Count <> 5 Then
-                                Throw New CGSIIException("jacTableファイルのフォーマットが正しくありません。")
+                                Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_FORMAT)
                             End If
 
                             ' CBool accepts 1 and 0 as well as True and False. A value too
@@ -175,7 +175,7 @@ Public Class JacTable
                         End If
                     Loop While line IsNot Nothing
                 Catch ic As InvalidCastException
-                    Throw New CGSIIException("jacTableファイルのフォーマットが正しくありません。")
+                    Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_FORMAT)
                 Catch ex As Exception
                     Throw ex
                 End Try
@@ -201,11 +201,11 @@ Public Class JacTable
     ''' <returns>データ</returns>
     Public Function GetTableData(ByVal index As Integer) As JacTableData
         If _tableDatas.Count = 0 Then
-            Throw New CGSIIException("テーブルが読み込まれていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_NULL)
         End If
 
         If index < 0 OrElse index >= _tableDatas.Count Then
-            Throw New CGSIIException("指定したインデックスがテーブルデータの範囲外です。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_OUTOFRANGE)
         End If
 
         GetTableData = _tableDatas.Item(index)
@@ -219,7 +219,7 @@ Public Class JacTable
     ''' <returns>該当するジャカードタイプ</returns>
     Public Function GetTableData(ByVal jacType As JacType, ByVal recordByteNum As UInt16, Optional ByVal gyouNum As UInt16 = 0, Optional ByVal retsuNum As UInt16 = 0) As JacTableData
         If _tableDatas.Count = 0 Then
-            Throw New CGSIIException("テーブルが読み込まれていません。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_NULL)
         End If
 
         Dim result As JacTableData
@@ -230,7 +230,7 @@ Public Class JacTable
 
         If tmpResults.Count = 0 Then
             '該当するジャカードタイプが見つからない場合
-            Throw New CGSIIException("該当するジャカードタイプが見つかりません。" & vbCrLf & "このタイプのCGSIIファイルをお使いになりたい場合はお問い合わせください。")
+            Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_UNFOUND)
         Else
             ' A single match is returned even when gyouNum and retsuNum are given and do not
             ' agree with it.
@@ -253,7 +253,7 @@ Public Class JacTable
 
                         If tmpResult Is Nothing Then
                             '該当するジャカードタイプが見つからない場合
-                            Throw New CGSIIException("該当するジャカードタイプが見つかりません。" & vbCrLf & "このタイプのCGSIIファイルをお使いになりたい場合はお問い合わせください。")
+                            Throw New CGSIIException(CGSIIException.CGSE_JACTABLE_UNFOUND)
                         End If
                     End If
                     '結局1つになったらこれで確定

@@ -37,11 +37,11 @@ Public Class RecordIndex : Implements ICloneable
 		'--------------------------------------------------------
 		' 引数チェック
 		'--------------------------------------------------------
-		If bytes.Count <> RECORDINDEX_SIZE Then Throw New CGSIIException("RecordIndexオブジェクトに与えるByte配列のデータサイズが異なります。")
+		If bytes.Count <> RECORDINDEX_SIZE Then Throw New CGSIIException(CGSIIException.CGSE_RECORDINDEX_DIFFERSIZE)
 		' The fixed layout read below: bytes 0-3 RecordSerialNum, 4-7 Koshiban, 8 Renban, 9 Hiban,
 		' 10-11 Iroban, 12-15 ReserveBytes. Multi-byte fields go through BitConverter, so they use
 		' this machine's byte order.
-		If LBound(bytes) <> 0 OrElse UBound(bytes) <> RECORDINDEX_SIZE - 1 Then Throw New CGSIIException("配列の範囲が異なります。")
+		If LBound(bytes) <> 0 OrElse UBound(bytes) <> RECORDINDEX_SIZE - 1 Then Throw New CGSIIException(CGSIIException.CGSE_ARRAYRANGE)
 
 		' バイト配列から値を取得する
 		Me.RecordSerialNum = BitConverter.ToUInt32(bytes, 0)

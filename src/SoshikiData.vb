@@ -57,7 +57,7 @@ Public Class SoshikiData : Implements ICloneable
 		Set(value As Integer)
 			' The bound keeps DX strictly between -YokoNum and YokoNum, so Slide needs only one
 			' wrap. Each set re-slides from def, so assigning 2 twice leaves a shift of 2, not 4.
-			If value >= Me.YokoNum OrElse value <= -Me.YokoNum Then Throw New CGSIIException("起点のスライド量の値が組織の大きさを上回っています。")
+			If value >= Me.YokoNum OrElse value <= -Me.YokoNum Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_SLIDEVALUE)
 
 			'値をセット
 			_dx = value
@@ -71,7 +71,7 @@ Public Class SoshikiData : Implements ICloneable
 			Return _dy
 		End Get
 		Set(value As Integer)
-			If value >= Me.TateNum OrElse value <= -Me.TateNum Then Throw New CGSIIException("起点のスライド量の値が組織の大きさを上回っています。")
+			If value >= Me.TateNum OrElse value <= -Me.TateNum Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_SLIDEVALUE)
 
 			'値をセット
 			_dy = value
@@ -130,7 +130,7 @@ Public Class SoshikiData : Implements ICloneable
 	Public Sub Read(ByVal filePath As String)
 		' The last three characters must be .FB in any case. A path shorter than three characters
 		' makes Substring throw.
-		If filePath.Substring(filePath.Length - 3, 3).ToUpper <> ".FB" Then Throw New CGSIIException("拡張子が組織ファイルのものと異なります。")
+		If filePath.Substring(filePath.Length - 3, 3).ToUpper <> ".FB" Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_INVALID_EXTENSION)
 		' FilePath must be set first, because the parameterless Read opens Me.FilePath.
 		Me.FilePath = filePath
 		Me.Read()
@@ -245,7 +245,7 @@ Public Class SoshikiData : Implements ICloneable
 	''' </summary>
 	''' <returns>DXとDYの値を反映した組織データ</returns>
 	Public Function GetData() As Byte(,)
-		If curSoshikiData Is Nothing Then Throw New CGSIIException("組織データが設定されていません。")
+		If curSoshikiData Is Nothing Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_NULL)
 		' Returns the live array, not a copy. Writes into it change cur only and are lost at the
 		' next Slide.
 		Return CType(curSoshikiData, Byte(,))
@@ -261,7 +261,7 @@ Public Class SoshikiData : Implements ICloneable
 		Try
 			Return curSoshikiData(x, y)
 		Catch ex As IndexOutOfRangeException
-			Throw New CGSIIException("座標が組織データの範囲外です。")
+			Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_OUTOFRANGE)
 		End Try
 	End Function
 
@@ -294,7 +294,7 @@ Public Class SoshikiData : Implements ICloneable
 			curSoshikiData(x, y) = value
 			defSoshikiData(trueX, trueY) = value
 		Catch ex As IndexOutOfRangeException
-			Throw New CGSIIException("座標が組織データの範囲外です。")
+			Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_OUTOFRANGE)
 		End Try
 
 	End Sub
@@ -341,7 +341,7 @@ Public Class SoshikiData : Implements ICloneable
 	Public Function GetBitmap(ByVal pxWidth As Integer) As Bitmap
 		' Each dot is pxWidth square, with a 1 px line after it and a closing line at the end. At
 		' pxWidth 8, 8 x 6 dots give a 73 x 55 bitmap.
-		If curSoshikiData Is Nothing Then Throw New CGSIIException("組織データが設定されていません。")
+		If curSoshikiData Is Nothing Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_NULL)
 
 		'Bitmap作成準備
 		Dim bmp As New Bitmap(Me.YokoNum * (pxWidth + 1) + 1,
@@ -424,7 +424,7 @@ Public Class SoshikiData : Implements ICloneable
 	''' YokoNum 5 and moveX -2 move x 0 to 3 and x 4 to 2.
 	''' </summary>
 	Private Sub Slide(ByVal moveX, ByVal moveY)
-		If defSoshikiData Is Nothing Then Throw New CGSIIException("組織データが設定されていません。")
+		If defSoshikiData Is Nothing Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_NULL)
 
 		Dim setX As Integer = 0
 		Dim setY As Integer = 0

@@ -47,11 +47,11 @@ Public Class TitleBlock
     ''' </summary>
     Public Sub Read(ByVal bytes As Byte())
         If bytes.Count() <> TITLEBLOCK_SIZE Then
-            Throw New CGSIIException("TitleBlockオブジェクトに与えるByte配列のデータサイズが異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_TITLE_DIFFERSIZE)
         End If
 
         If LBound(bytes) <> 0 OrElse UBound(bytes) <> TITLEBLOCK_SIZE - 1 Then
-            Throw New CGSIIException("配列の範囲が異なります。")
+            Throw New CGSIIException(CGSIIException.CGSE_ARRAYRANGE)
         End If
 
         ' Code page 932 is Shift_JIS. Zero padding is decoded as trailing NUL characters and kept
