@@ -1039,7 +1039,7 @@ Public Class CGSII
         Me.Title.RetsuNum = retsuNum
 
         'レコードバイト数
-        Me.Title.RecordByteNum = CType((((gyouNum * retsuNum) - 1) \ 8) + 1 + 15, UInt16)
+        Me.Title.RecordByteNum = (((gyouNum * retsuNum) - 1) \ 8) + 1 + 15
         Me.Title.UserData = ""
         ' These are the single-file values that CheckTitleBlock expects: FileNum 0, FileSerialNum
         ' 0, EOFFlg True, FileIndexOffset 0 and ExtByteNum 0.
@@ -1048,7 +1048,7 @@ Public Class CGSII
         Me.Title.EOFFlg = True
         Me.Title.StartRecSerialNum = 1
         'レコードシリアルナンバーの終了位置=越数*一幅あたりの番数
-        Me.Title.EndRecSerialNum = CType(koshiNum * monNumPerOneKoshi, UInteger)
+        Me.Title.EndRecSerialNum = koshiNum * monNumPerOneKoshi
 
         If hasIndex Then
             'レコードインデックス位置=ヘッダ(12)+タイトルブロック(98)+レコードバイト数*データ数
@@ -1090,8 +1090,8 @@ Public Class CGSII
                 ' Serials run through all koshi in order. For example, with monNumPerOneKoshi 4,
                 ' the third record of the second koshi (i = 1, j = 2) gets serial 7, koshiban 2
                 ' and renban 3.
-                Dim dr As New DataRecord(cb, CType(j + i * monNumPerOneKoshi + 1, UInteger), _
-                      CType(i + 1, UInteger), CType(j + 1, Byte), _
+                Dim dr As New DataRecord(cb, j + i * monNumPerOneKoshi + 1, _
+                      i + 1, j + 1, _
                       hibanArray(j), 0, 0, Me.Title.RecordByteNum)
                 If i = koshiNum - 1 AndAlso j = monNumPerOneKoshi - 1 Then
                     dr.ControlByte.IsEOC = True
@@ -1711,10 +1711,7 @@ Public Class CGSII
 
         ' The count includes OTR and DLT records, since GetDataRecordsFromHiban does not filter
         ' them.
-        Dim records As List(Of DataRecord) = GetDataRecordsFromHiban(hiban)
-        Dim num As Integer = records.Count
-
-        Return num
+        Return GetDataRecordsFromHiban(hiban).Count
     End Function
 
     ''' <summary>
@@ -1728,10 +1725,7 @@ Public Class CGSII
             Throw New CGSIIException(CGSIIException.CGSE_CGSII_NULL)
         End If
 
-        Dim records As List(Of DataRecord) = GetDataRecordsFromIroban(iroban)
-        Dim num As Integer = records.Count
-
-        Return num
+        Return GetDataRecordsFromIroban(iroban).Count
     End Function
 #End Region
 
@@ -2103,7 +2097,7 @@ Public Class CGSII
                 Me.DataRecords(endRecSerialNum).ControlByte.IsDLT
             endRecSerialNum -= 1
         End While
-        Dim indexCount As Integer = CType(Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI, Integer)
+        Dim indexCount As Integer = Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI
         If indexCount <> Me.RecordIndexes.Count Then
             Return False
         End If
@@ -2112,7 +2106,7 @@ Public Class CGSII
             ' Entry i must describe the first record at or after serial (i + 1) * 100 that is
             ' neither OTR nor DLT. Every serial probed on the way must exist in DataRecords,
             ' otherwise Item(0) on the empty result throws ArgumentOutOfRangeException.
-            Dim indexSerialNum As UInteger = CType((i + 1) * 100, UInteger)
+            Dim indexSerialNum As UInteger = (i + 1) * 100
             Dim [record] As DataRecord = Me.GetDataRecordsFromSerialNum(indexSerialNum).Item(0)
             While [record].ControlByte.IsOTR OrElse [record].ControlByte.IsDLT
                 indexSerialNum += 1
@@ -2173,7 +2167,7 @@ Public Class CGSII
                     Me.DataRecords(endRecSerialNum).ControlByte.IsDLT
                 endRecSerialNum -= 1
             End While
-            Dim indexCount As Integer = CType(Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI, Integer)
+            Dim indexCount As Integer = Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI
             If indexCount <> Me.RecordIndexes.Count Then
                 errIndexList.Add(-4)
             End If
@@ -2185,7 +2179,7 @@ Public Class CGSII
                     Return False
                 End If
 
-                Dim indexSerialNum As UInteger = CType((i + 1) * 100, UInteger)
+                Dim indexSerialNum As UInteger = (i + 1) * 100
                 Dim [record] As DataRecord = Me.GetDataRecordsFromSerialNum(indexSerialNum).Item(0)
                 While [record].ControlByte.IsOTR OrElse [record].ControlByte.IsDLT
                     indexSerialNum += 1
@@ -2235,7 +2229,7 @@ Public Class CGSII
 
         ' Numbering follows list order and includes OTR and DLT records.
         For i As Integer = 0 To Me.DataRecords.Count - 1
-            Me.DataRecords(i).RecordSerialNum = CType(i + 1, UInteger)
+            Me.DataRecords(i).RecordSerialNum = i + 1
         Next
     End Sub
 
@@ -2374,7 +2368,7 @@ Public Class CGSII
         ' exist, which holds after ReCreateRecordSerialNum has numbered the records 1..Count. The
         ' entry copies whatever record has that serial, OTR and DLT records included.
         For i As Integer = 100 To num Step 100
-            Dim dr As DataRecord = Me.GetDataRecordsFromSerialNum(CType(i, UInteger)).Item(0)
+            Dim dr As DataRecord = Me.GetDataRecordsFromSerialNum(i).Item(0)
             Dim ri As New RecordIndex()
             ri.RecordSerialNum = dr.RecordSerialNum
             ri.Koshiban = dr.Koshiban
@@ -2530,7 +2524,7 @@ Public Class CGSII
         Me.Title.FileSerialNum = 0
         Me.Title.EOFFlg = True
         Me.Title.StartRecSerialNum = 1
-        Me.Title.EndRecSerialNum = CType(Me.DataRecords.Count, UInteger)
+        Me.Title.EndRecSerialNum = Me.DataRecords.Count
 
         ' The same setting also decides whether Write emits the index, so the offset matches the
         ' written file.
@@ -2560,14 +2554,12 @@ Public Class CGSII
 
         Dim headerBytes(CGSII.HEADER_SIZE - 1) As Byte
 
-        Dim signature(9) As Byte
-        signature = Encoding.ASCII.GetBytes(Me.CgsSign)
+        Dim signature As Byte() = Encoding.ASCII.GetBytes(Me.CgsSign)
         For i As Integer = 0 To 9
             headerBytes(i) = signature(i)
         Next
 
-        Dim extDataTypeBytes(1) As Byte
-        extDataTypeBytes = BitConverter.GetBytes(Me.ExtDataTypeNum)
+        Dim extDataTypeBytes As Byte() = BitConverter.GetBytes(Me.ExtDataTypeNum)
         For i As Integer = 0 To 1
             headerBytes(i + 10) = extDataTypeBytes(i)
         Next
@@ -2969,7 +2961,7 @@ Public Class CGSII
         For i As Integer = 0 To colorList.Count - 1
             colorList(i) = New List(Of Byte)
         Next
-        Dim dispHaribansFlg As Boolean = If(dispHaribans Is Nothing, False, True)
+        Dim dispHaribansFlg As Boolean = dispHaribans IsNot Nothing
 
         ' 越が終わるごとに、その越の針ごとの色を登録する
         Dim addKoshiColors As Action =
@@ -3052,7 +3044,7 @@ Public Class CGSII
             Dim cgsColorListSorted As New List(Of List(Of Byte))
 
             For i As Integer = 0 To cgsColorList.Count - 1
-                Dim sortSrcColorList As List(Of Byte) = CType(cgsColorList(i), List(Of Byte))
+                Dim sortSrcColorList As List(Of Byte) = cgsColorList(i)
 
                 If cgsColorListSorted.Count = 0 Then 'ソート完了値が空
                     'ただし追加

@@ -345,7 +345,7 @@ Public Module CGSIISettings
         Return Read(My.Application.Info.DirectoryPath & "\" & _settingsFileName)
     End Function
 
-    Function Read(ByVal settingsFilePath As String)
+    Function Read(ByVal settingsFilePath As String) As Boolean
         'ファイルから読み込む
         'ファイルが存在しない場合, FileNotFoundExceptionを発生させる
         Try
@@ -385,8 +385,7 @@ Public Module CGSIISettings
             ' line with its open tag, value and close tag together, which is the only layout
             ' ParseLine can read back.
             Using sw As IO.StreamWriter = New IO.StreamWriter(settingsFilePath, False, System.Text.Encoding.GetEncoding(932))
-                Dim strBuffer As String = "<?xml version=""1.0"" encoding=""shift-jis""?>"
-                sw.WriteLine(strBuffer)
+                sw.WriteLine("<?xml version=""1.0"" encoding=""shift-jis""?>")
                 sw.WriteLine("<settings>")
                 ' Values are written unescaped. ParseLine takes the text between the first '>' and
                 ' the last '<', so a value containing either character would not read back the
@@ -474,21 +473,21 @@ Public Module CGSIISettings
             Case "LastCGSIIDirPathMode"
                 ' Only the exact text "True", as Boolean.ToString writes it, gives True. Any other
                 ' text, including "true" or an empty value, gives False.
-                _lastCGSIIDirPathMode = If(value = "True", True, False)
+                _lastCGSIIDirPathMode = value = "True"
             Case "LastHaritsukaiDirPathMode"
-                _lastHaritsukaiDirPathMode = If(value = "True", True, False)
+                _lastHaritsukaiDirPathMode = value = "True"
             Case "LastSoshikiDirPathMode"
-                _lastSoshikiDirPathMode = If(value = "True", True, False)
+                _lastSoshikiDirPathMode = value = "True"
             Case "LastHibakoDirPathMode"
-                _lastHibakoDirPathMode = If(value = "True", True, False)
+                _lastHibakoDirPathMode = value = "True"
             Case "LastBmpDirPathMode"
-                _lastBmpDirPathMode = If(value = "True", True, False)
+                _lastBmpDirPathMode = value = "True"
             Case "LastMtrDirPathMode"
-                _lastMtrDirPathMode = If(value = "True", True, False)
+                _lastMtrDirPathMode = value = "True"
             Case "LastMonDirPathMode"
-                _lastMonDirPathMode = If(value = "True", True, False)
+                _lastMonDirPathMode = value = "True"
             Case "LastIdcDirPathMode"
-                _lastIdcDirPathMode = If(value = "True", True, False)
+                _lastIdcDirPathMode = value = "True"
             Case "ManualCGSIIDirPath"
                 _manualCGSIIDirPath = value
             Case "ManualHaritsukaiDirPath"
@@ -506,7 +505,7 @@ Public Module CGSIISettings
             Case "ManualIdcDirPath"
                 _manualIdcDirPath = value
             Case "WritesRecordIndex"
-                _writesRecordIndex = If(value = "True", True, False)
+                _writesRecordIndex = value = "True"
             Case Else
                 ' Unknown keys return False so Read does not count them toward its format check.
                 Return False

@@ -431,7 +431,7 @@ Public Class HaritsukaiData
                     ' the top 2 bits hold the JacType value. For example, 76 (binary 01001100)
                     ' reads back as KuchiNum 1200 and JacType 1. Byte 15 is not used.
                     KuchiNum = (buf(14) And &H3FS) * 100
-                    JacType = CType(CByte((buf(14) And &HC0S) >> 6), JacType)
+                    JacType = CType((buf(14) And &HC0S) >> 6, JacType)
                     HoleNum = BitConverter.ToUInt16(buf, 16)
                     ' The header has room for only six hole positions, at bytes 18 to 29. Any
                     ' entry past the sixth is not stored.
@@ -449,9 +449,9 @@ Public Class HaritsukaiData
                     Dim iMakitoriStopHariPos As Integer = Array.IndexOf(_hariKinouData, MakitoriStopID)
                     ' Stop positions are 1-based, and the first matching needle wins. When the ID
                     ' is absent, the value already held is kept.
-                    If iMakitoriStopHariPos >= 0 Then MakitoriStopHariban = CType(iMakitoriStopHariPos + 1, UInt16)
+                    If iMakitoriStopHariPos >= 0 Then MakitoriStopHariban = iMakitoriStopHariPos + 1
                     Dim iShokkiStopHariPos As Integer = Array.IndexOf(_hariKinouData, ShokkiStopID)
-                    If iShokkiStopHariPos >= 0 Then ShokkiStopHariban = CType(iShokkiStopHariPos + 1, UInt16)
+                    If iShokkiStopHariPos >= 0 Then ShokkiStopHariban = iShokkiStopHariPos + 1
 
 
                     '吊方データ
@@ -513,7 +513,7 @@ Public Class HaritsukaiData
                 ' The layout is a 30-byte header followed by one function byte per needle.
                 ' Tsurikata records are appended after that.
                 Dim datas(30 + HariNum - 1) As Byte
-                Dim tempBuf(1) As Byte
+                Dim tempBuf As Byte()
 
                 tempBuf = BitConverter.GetBytes(HariNum)
                 datas(0) = tempBuf(0)
@@ -549,7 +549,7 @@ Public Class HaritsukaiData
                     ' This packs KuchiNum \ 100 into the low 6 bits and JacType into the top 2
                     ' bits. For example, KuchiNum 1200 with JacType 1 gives 12 + 64 = 76. Any part
                     ' below 100 is lost, so 1250 is read back as 1200.
-                    datas(14) = KuchiNum \ 100 + CType((CType(JacType, Byte) << 6), Byte)
+                    datas(14) = KuchiNum \ 100 + (CType(JacType, Byte) << 6)
                 Else
                     datas(14) = CType(JacType, Byte) << 6
                 End If
@@ -1095,8 +1095,7 @@ setColor:
         ' The drawing is mirrored on both axes, so the top-left cell is the highest needle. With
         ' GyouNum 4, RetsuNum 8 and pxWidth 5, the point (0, 0) gives gyou 0 and retsu 0, so the
         ' needle is 8 + 3 * 8 = 32. The result is 1-based.
-        Dim hariban As UInt16 = RetsuNum - retsu - 1 + 1 + (GyouNum - gyou - 1) * RetsuNum
-        Return hariban
+        Return RetsuNum - retsu - 1 + 1 + (GyouNum - gyou - 1) * RetsuNum
     End Function
 
     ''' <summary>
@@ -1167,7 +1166,7 @@ setColor:
     Public Function GetMonBitMask() As Byte()
         ' The mask has one bit per needle, rounded up to whole bytes. For example, 600 needles
         ' give 75 bytes. HariNum 0 still yields a single byte.
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
         Dim invalidMonID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
@@ -1218,7 +1217,7 @@ setColor:
     ''' 指定した機能番号のビットが設定されたMonBitMaskを取得します。
     ''' </summary>
     Public Function GetMonBitMask(ByVal monID As Byte) As Byte()
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
         Dim invalidMonID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
@@ -1240,7 +1239,7 @@ setColor:
     Public Function GetKoukanBitMask() As Byte()
         ' Unlike the overload with parameters, this one returns an all-zero mask instead of
         ' throwing when nothing matches.
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             If _hariKinouData(i) = KoukanLeftID OrElse _hariKinouData(i) = KoukanRightID Then
@@ -1255,7 +1254,7 @@ setColor:
     ''' 指定された交互織りの機能番号のみビットが設定されたMonBitMaskを取得します。
     ''' </summary>
     Public Function GetKoukanBitMask(ByVal koukanLeftID As Byte, ByVal koukanRightID As Byte) As Byte()
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
         Dim invalidID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
@@ -1276,7 +1275,7 @@ setColor:
     ''' 特殊機能用の兎耳が設定されたビットマスクを返します。
     ''' </summary>
     Public Function GetFuzokuBitMask() As Byte()
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             ' Function 0, unassigned needles (&HFF) and the Mon function are all left out of this
@@ -1299,7 +1298,7 @@ setColor:
     ''' <param name="monID">紋として扱う機能番号</param>
     ''' <returns>ビットリストの番目の値が1である場合、紋としてCGSII織機へ送信され処理されます。</returns>
     Public Function GetFuzokuBitMask(ByVal monID As Byte) As Byte()
-        Dim bitMask(CInt((HariNum - 1) \ 8)) As Byte
+        Dim bitMask((HariNum - 1) \ 8) As Byte
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             If Not _

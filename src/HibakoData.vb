@@ -322,7 +322,7 @@ Public Class HibakoData
                 End If
 
                 Dim bytes(byteNum - 1) As Byte
-                Dim byteTemp(1) As Byte
+                Dim byteTemp As Byte()
 
                 'byte配列にデータを代入
 

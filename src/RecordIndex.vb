@@ -60,7 +60,7 @@ Public Class RecordIndex : Implements ICloneable
 		' Writes the same offsets Read uses, so Read(GetBytes()) restores every property. Neither
 		' side checks the ranges given in the property summaries.
 		Dim bytes(RECORDINDEX_SIZE - 1) As Byte
-		Dim tempBytes(3) As Byte
+		Dim tempBytes As Byte()
 		' RecordSerialNum
 		tempBytes = BitConverter.GetBytes(Me.RecordSerialNum)
 		For byteP As Integer = 0 To 3

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
-Imports System.Windows.Forms
 
 ''' <summary>組織データにアクセスするインターフェースを提供するクラスです。</summary>
 Public Class SoshikiData : Implements ICloneable
@@ -157,7 +156,7 @@ Public Class SoshikiData : Implements ICloneable
 			Try
 
 				Dim tempData(4 + (Me.YokoNum * Me.TateNum) - 1) As Byte
-				Dim tempBytes(1) As Byte
+				Dim tempBytes As Byte()
 				tempBytes = BitConverter.GetBytes(Me.YokoNum)
 				tempData(0) = tempBytes(0)
 				tempData(1) = tempBytes(1)
@@ -248,7 +247,7 @@ Public Class SoshikiData : Implements ICloneable
 		If curSoshikiData Is Nothing Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_NULL)
 		' Returns the live array, not a copy. Writes into it change cur only and are lost at the
 		' next Slide.
-		Return CType(curSoshikiData, Byte(,))
+		Return curSoshikiData
 	End Function
 
 	''' <summary>
@@ -362,8 +361,6 @@ Public Class SoshikiData : Implements ICloneable
 		'横、縦を１ドットずつ処理
 		For x = 0 To Me.YokoNum - 1
 			For y = 0 To Me.TateNum - 1
-				Dim pos As Integer = x * Me.TateNum + y
-
 
 				Dim drawColor As Color
 				'色をセット
@@ -423,7 +420,7 @@ Public Class SoshikiData : Implements ICloneable
 	''' Rebuilds cur from def: def(x, y) lands at (x + moveX, y + moveY), wrapped once. Example:
 	''' YokoNum 5 and moveX -2 move x 0 to 3 and x 4 to 2.
 	''' </summary>
-	Private Sub Slide(ByVal moveX, ByVal moveY)
+	Private Sub Slide(ByVal moveX As Integer, ByVal moveY As Integer)
 		If defSoshikiData Is Nothing Then Throw New CGSIIException(CGSIIException.CGSE_SOSHIKI_NULL)
 
 		Dim setX As Integer = 0

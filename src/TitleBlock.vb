@@ -1,5 +1,3 @@
-Imports System.Data.SqlTypes
-
 ''' <summary>
 ''' Fixed 98-byte header block of a pattern file. Read and GetBytes use the same byte offsets, so a
 ''' field moved in one must be moved in the other.

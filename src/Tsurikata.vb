@@ -1,4 +1,3 @@
-Imports System.Data.SqlTypes
 ''' <summary>
 ''' Hook-order data for one function ID. HariNum holds the number of entries in TsurijunData.
 ''' </summary>

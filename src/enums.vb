@@ -1,5 +1,3 @@
-Imports System.Data.SqlTypes
-
 ''' <summary>
 ''' Each value is a single bit so several problems can be OR-ed together. Bits 8192 to 32768 are
 ''' unused.
