@@ -2092,12 +2092,12 @@ Public Class CGSII
         ' The expected number of index entries comes from the last record that is neither OTR nor
         ' DLT: one entry per full hundred of its serial. A last serial of 350 therefore expects 3
         ' entries. If every record is OTR or DLT, the backward walk passes index 0 and throws.
-        Dim endRecSerialNum As Integer = Me.DataNum - 1
-        While Me.DataRecords(endRecSerialNum).ControlByte.IsOTR OrElse _
-                Me.DataRecords(endRecSerialNum).ControlByte.IsDLT
-            endRecSerialNum -= 1
+        Dim endRecIndex As Integer = Me.DataNum - 1
+        While Me.DataRecords(endRecIndex).ControlByte.IsOTR OrElse _
+                Me.DataRecords(endRecIndex).ControlByte.IsDLT
+            endRecIndex -= 1
         End While
-        Dim indexCount As Integer = Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI
+        Dim indexCount As Integer = Me.DataRecords(endRecIndex).RecordSerialNum \ 100UI
         If indexCount <> Me.RecordIndexes.Count Then
             Return False
         End If
@@ -2162,12 +2162,12 @@ Public Class CGSII
             End If
 
 
-            Dim endRecSerialNum As Integer = Me.DataNum - 1
-            While Me.DataRecords(endRecSerialNum).ControlByte.IsOTR OrElse _
-                    Me.DataRecords(endRecSerialNum).ControlByte.IsDLT
-                endRecSerialNum -= 1
+            Dim endRecIndex As Integer = Me.DataNum - 1
+            While Me.DataRecords(endRecIndex).ControlByte.IsOTR OrElse _
+                    Me.DataRecords(endRecIndex).ControlByte.IsDLT
+                endRecIndex -= 1
             End While
-            Dim indexCount As Integer = Me.DataRecords(endRecSerialNum).RecordSerialNum \ 100UI
+            Dim indexCount As Integer = Me.DataRecords(endRecIndex).RecordSerialNum \ 100UI
             If indexCount <> Me.RecordIndexes.Count Then
                 errIndexList.Add(-4)
             End If
@@ -2908,12 +2908,12 @@ Public Class CGSII
             Throw New CGSIIException("ビットマップが8bitではありません。")
         End If
 
-        Dim pallets() As Color = bmp.Palette.Entries
+        Dim palette() As Color = bmp.Palette.Entries
 
         ' All 256 entries are copied, so a bitmap palette with fewer than 256 entries makes this
         ' loop throw.
         For i As Integer = 0 To 255
-            Me.Graphics.ColorPalette(i) = pallets(i)
+            Me.Graphics.ColorPalette(i) = palette(i)
         Next
 
         Return

@@ -429,24 +429,24 @@ Public Module CGSIISettings
     ''' <summary>設定ファイル行パース</summary>
     ''' <remarks>失敗時Key:""を返す</remarks>
     Private Function ParseLine(ByVal str As String) As KeyValuePair(Of String, String)
-        Dim innerStartIndex As Integer = str.IndexOf("<")
-        Dim innerEndIndex As Integer = str.LastIndexOf("<")
-        Dim outerStartIndex As Integer = str.IndexOf(">")
-        Dim outerEndIndex As Integer = str.LastIndexOf(">")
-        If innerStartIndex < 0 OrElse outerStartIndex < 0 Then
+        Dim firstOpenIndex As Integer = str.IndexOf("<")
+        Dim lastOpenIndex As Integer = str.LastIndexOf("<")
+        Dim firstCloseIndex As Integer = str.IndexOf(">")
+        Dim lastCloseIndex As Integer = str.LastIndexOf(">")
+        If firstOpenIndex < 0 OrElse firstCloseIndex < 0 Then
             Return New KeyValuePair(Of String, String)("", "")
-        ElseIf innerStartIndex = innerEndIndex OrElse outerStartIndex = outerEndIndex Then
+        ElseIf firstOpenIndex = lastOpenIndex OrElse firstCloseIndex = lastCloseIndex Then
             Return New KeyValuePair(Of String, String)("", "")
         End If
         ' Worked example for the tab-indented line "<MtrDirPath>D:\m</MtrDirPath>": the first '<'
         ' is at 1, the first '>' at 12 and the last '<' at 17. So Key = Substring(2, 10) =
         ' "MtrDirPath" and Value = Substring(13, 4) = "D:\m". The closing tag name is never
         ' checked.
-        Dim Key As String = str.Substring(innerStartIndex + 1, outerStartIndex - innerStartIndex - 1)
+        Dim key As String = str.Substring(firstOpenIndex + 1, firstCloseIndex - firstOpenIndex - 1)
         ' If the last '<' comes before the first '>', the length is negative and Substring throws.
         ' Read passes that exception on.
-        Dim Value As String = str.Substring(outerStartIndex + 1, innerEndIndex - outerStartIndex - 1)
-        Return New KeyValuePair(Of String, String)(Key, Value)
+        Dim value As String = str.Substring(firstCloseIndex + 1, lastOpenIndex - firstCloseIndex - 1)
+        Return New KeyValuePair(Of String, String)(key, value)
     End Function
     '------------------------------------------------------------
     ''' <summary>設定値格納</summary>

@@ -32,22 +32,22 @@ Public Class FuzokubariData
                                          FileMode.Open, _
                                          FileAccess.Read)
         'ファイルヘッダ部分の読み込み
-        Dim averageFromHeader(FUZOKUBARI_HEADER_SIZE - 1) As Byte
+        Dim headerBytes(FUZOKUBARI_HEADER_SIZE - 1) As Byte
         'かなり特殊なヘッダ読み込み(2016/08/13)
-        fs.Read(averageFromHeader, 0, FUZOKUBARI_HEADER_SIZE)
+        fs.Read(headerBytes, 0, FUZOKUBARI_HEADER_SIZE)
         ' The first two bytes hold the needle count in little-endian order on Windows; bytes 03
         ' 00 give 3.
-        _hariNum = BitConverter.ToUInt16(averageFromHeader, 0)
+        _hariNum = BitConverter.ToUInt16(headerBytes, 0)
 
         '付属針毎の張り番号取得
-        Dim haribanFromHaribanList(_hariNum * 2 - 1) As Byte
+        Dim haribanBytes(_hariNum * 2 - 1) As Byte
         ' Each position takes two bytes, so 3 needles read 6 bytes. A count of 0 gives an empty
         ' array and no loop pass.
-        fs.Read(haribanFromHaribanList, 0, _hariNum * 2)
+        fs.Read(haribanBytes, 0, _hariNum * 2)
         HaribanList.Clear()
         For i As Integer = 0 To _hariNum - 1
           ' Positions are stored zero-based and kept one-based, so a stored 0 becomes needle 1.
-          Dim number As UShort = BitConverter.ToUInt16(haribanFromHaribanList, (i * 2)) + 1
+          Dim number As UShort = BitConverter.ToUInt16(haribanBytes, (i * 2)) + 1
           HaribanList.Add(number)
         Next
       End Using
@@ -56,8 +56,8 @@ Public Class FuzokubariData
       If CGSIISettings.LastHaritsukaiDirPathMode = True Then
         ' The folder is everything before the last backslash. A path with no backslash names no
         ' folder, and the one already saved is kept.
-        Dim IndexOfSlash As Integer = filePath.LastIndexOf("\")
-        If IndexOfSlash >= 0 Then CGSIISettings.HaritsukaiDirPath = filePath.Substring(0, IndexOfSlash)
+        Dim lastBackslashIndex As Integer = filePath.LastIndexOf("\")
+        If lastBackslashIndex >= 0 Then CGSIISettings.HaritsukaiDirPath = filePath.Substring(0, lastBackslashIndex)
       End If
 
     Catch ex As Exception

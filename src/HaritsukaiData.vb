@@ -735,9 +735,9 @@ Public Class HaritsukaiData
         For gyou As Integer = 0 To GyouNum - 1
             For retsu As Integer = 0 To RetsuNum - 1
                 Dim hariban As Integer = gyou * RetsuNum + retsu
-                Dim tsurikata As Byte = _hariKinouData(hariban)
+                Dim kinouID As Byte = _hariKinouData(hariban)
                 Dim monColor As Color
-                If tsurikata = &HFFS Then
+                If kinouID = &HFFS Then
                     If displaysHole Then
                         If HoleNum() > 0 AndAlso HoleHaribans(0) > 0 Then
                             ' A hole only shows on an unassigned needle (&HFF). It covers a 2x2
@@ -785,12 +785,12 @@ Public Class HaritsukaiData
                                 GoTo setColor
                             End If
                         End If
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     Else
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     End If
                 Else
-                    monColor = GetHaritsukaiColor(tsurikata)
+                    monColor = GetHaritsukaiColor(kinouID)
                 End If
 
 setColor:
@@ -851,9 +851,9 @@ setColor:
         For gyou As Integer = 0 To GyouNum - 1
             For retsu As Integer = 0 To RetsuNum - 1
                 Dim hariban As Integer = gyou * RetsuNum + retsu
-                Dim tsurikata As Byte = _hariKinouData(hariban)
+                Dim kinouID As Byte = _hariKinouData(hariban)
                 Dim monColor As Color
-                If tsurikata = &HFFS Then
+                If kinouID = &HFFS Then
                     If displaysHole Then
                         If HoleNum() > 0 AndAlso HoleHaribans(0) > 0 Then
                             If hariban = HoleHaribans(0) OrElse hariban = HoleHaribans(0) + 1 OrElse _
@@ -897,12 +897,12 @@ setColor:
                                 GoTo setColor
                             End If
                         End If
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     Else
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     End If
                 Else
-                    monColor = GetHaritsukaiColor(tsurikata)
+                    monColor = GetHaritsukaiColor(kinouID)
                 End If
 
 setColor:
@@ -967,9 +967,9 @@ setColor:
         For gyou As Integer = 0 To GyouNum - 1
             For retsu As Integer = 0 To RetsuNum - 1
                 Dim hariban As Integer = gyou * RetsuNum + retsu
-                Dim tsurikata As Byte = _hariKinouData(hariban)
+                Dim kinouID As Byte = _hariKinouData(hariban)
                 Dim monColor As Color
-                If tsurikata = &HFFS Then
+                If kinouID = &HFFS Then
                     If displaysHole Then
                         If HoleNum() > 0 AndAlso HoleHaribans(0) > 0 Then
                             If hariban = HoleHaribans(0) OrElse hariban = HoleHaribans(0) + 1 OrElse _
@@ -1013,12 +1013,12 @@ setColor:
                                 GoTo setColor
                             End If
                         End If
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     Else
-                        monColor = GetHaritsukaiColor(tsurikata)
+                        monColor = GetHaritsukaiColor(kinouID)
                     End If
                 Else
-                    monColor = GetHaritsukaiColor(tsurikata)
+                    monColor = GetHaritsukaiColor(kinouID)
                 End If
 
 setColor:
@@ -1116,7 +1116,7 @@ setColor:
         ' The rectangle is pxWidth + 2 wide so that it includes the grid lines on both sides of
         ' the cell.
         Dim y As Integer = retsu * (pxWidth + 1)
-        '座標計算 - START -
+        '座標計算 - END -
 
         Return New Rectangle(x, y, pxWidth + 2, pxWidth + 2)
     End Function
@@ -1155,7 +1155,7 @@ setColor:
             y1 = retsu2 * (pxWidth + 1)
             y2 = (retsu1 + 1) * (pxWidth + 1)
         End If
-        '座標計算 - START -
+        '座標計算 - END -
 
         Return New Rectangle(x1, y1, x2 - x1 + 1, y2 - y1 + 1)
     End Function
@@ -1167,7 +1167,7 @@ setColor:
         ' The mask has one bit per needle, rounded up to whole bytes. For example, 600 needles
         ' give 75 bytes. HariNum 0 still yields a single byte.
         Dim bitMask((HariNum - 1) \ 8) As Byte
-        Dim invalidMonID As Boolean = False
+        Dim hasMonID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             If _hariKinouData(i) = MonID Then
@@ -1175,12 +1175,12 @@ setColor:
                 ' example, index 10 sets the value 4 in byte 1.
                 bitMask(i \ 8) = bitMask(i \ 8) Or (1 << i Mod 8)
 
-                invalidMonID = True
+                hasMonID = True
             End If
         Next
 
         ' The flag turns True once any needle matches. If none does, the call throws.
-        If Not invalidMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
+        If Not hasMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function
@@ -1208,7 +1208,7 @@ setColor:
                 haribans.Add(RetsuNum - j - 1 + 1 + (GyouNum - i - 1) * RetsuNum)
             Next
         Next
-        '座標計算 - START -
+        '座標計算 - END -
 
         Return haribans
     End Function
@@ -1218,17 +1218,17 @@ setColor:
     ''' </summary>
     Public Function GetMonBitMask(ByVal monID As Byte) As Byte()
         Dim bitMask((HariNum - 1) \ 8) As Byte
-        Dim invalidMonID As Boolean = False
+        Dim hasMonID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             If _hariKinouData(i) = monID Then
                 bitMask(i \ 8) = bitMask(i \ 8) Or (1 << i Mod 8)
 
-                invalidMonID = True
+                hasMonID = True
             End If
         Next
 
-        If Not invalidMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
+        If Not hasMonID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function
@@ -1255,18 +1255,18 @@ setColor:
     ''' </summary>
     Public Function GetKoukanBitMask(ByVal koukanLeftID As Byte, ByVal koukanRightID As Byte) As Byte()
         Dim bitMask((HariNum - 1) \ 8) As Byte
-        Dim invalidID As Boolean = False
+        Dim hasID As Boolean = False
 
         For i As Integer = 0 To _hariKinouData.Count - 1
             If _hariKinouData(i) = koukanLeftID OrElse _hariKinouData(i) = koukanRightID Then
                 bitMask(i \ 8) = bitMask(i \ 8) Or (1 << i Mod 8)
 
-                invalidID = True
+                hasID = True
             End If
         Next
 
         ' This throws only when neither ID appears on any needle.
-        If Not invalidID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
+        If Not hasID Then Throw New CGSIIException(CGSIIException.CGSE_HARITSUKAI_INVALIDKINOUID)
 
         Return bitMask
     End Function
@@ -1392,7 +1392,7 @@ setColor:
     ''' <param name="gyouNum">行数</param>
     ''' <param name="retsuNum">列数</param>
     Public Shared Function CalcHoleHaribans(ByVal jacType As JacType, ByVal kuchiNum As UInt16, ByVal gyouNum As UInt16, ByVal retsuNum As UInt16) As List(Of UInt16)
-        Dim Haribans As New List(Of UInt16)
+        Dim haribans As New List(Of UInt16)
 
         Select Case jacType
             Case JacType.Nishijin
@@ -1402,23 +1402,23 @@ setColor:
                         ' placed in the middle two retsu. For example, RetsuNum 8, GyouNum 75 and
                         ' 200 mouths give 3 and 8 * 73 + 3 = 587, which are the first and last
                         ' pairs of gyou.
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                     Case 400, 600, 700
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum \ 2 - 1)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum \ 2 - 1)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                     Case 900, 1000
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * ((gyouNum - 2) \ 3)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                     Case 1200
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 4)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 2)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 3)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * ((gyouNum - 2) \ 4)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 2)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (((gyouNum - 2) \ 4) * 3)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                 End Select
             Case JacType.Kiryuu
                 Select Case kuchiNum
@@ -1426,25 +1426,25 @@ setColor:
                     ' empty list.
                     Case 1200
                     Case 400, 600, 700, 800, 900, 1000
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                 End Select
             Case JacType.Bansanji
                 Select Case kuchiNum
                     Case 900, 1000, 1200
-                        Haribans.Add((retsuNum * (gyouNum \ 2 - 1)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum \ 2 - 1)) + retsuNum \ 2 - 1)
                     Case 1300, 1500, 1800
-                        Haribans.Add(retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 - 2)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * ((gyouNum - 2) \ 3 + 1)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 - 1)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 + 2)) + retsuNum \ 2 - 1)
-                        Haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add(retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * ((gyouNum - 2) \ 3 - 2)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * ((gyouNum - 2) \ 3 + 1)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 - 1)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (((gyouNum - 2) \ 3) * 2 + 2)) + retsuNum \ 2 - 1)
+                        haribans.Add((retsuNum * (gyouNum - 2)) + retsuNum \ 2 - 1)
                 End Select
             Case JacType.Endless
         End Select
 
-        Return Haribans
+        Return haribans
     End Function
 
 #End Region

@@ -83,20 +83,20 @@ Public Class TitleBlock
     ''' </summary>
     Public Function GetBytes() As Byte()
         Dim res(TITLEBLOCK_SIZE - 1) As Byte
-        Dim wari(31) As Byte
+        Dim textBytes(31) As Byte
         Dim temp() As Byte
         Dim i As Integer
         ' A name that encodes to more than 32 bytes makes CopyTo throw. A shorter one leaves zeros
         ' after it.
-        System.Text.Encoding.GetEncoding(932).GetBytes(GaraName).CopyTo(wari, 0)
+        System.Text.Encoding.GetEncoding(932).GetBytes(GaraName).CopyTo(textBytes, 0)
         For i = 0 To 32 - 1
-            res(i) = wari(i)
+            res(i) = textBytes(i)
         Next
         ' Clearing stops GaraName bytes from showing after a shorter UserData.
-        Array.Clear(wari, 0, 32)
-        System.Text.Encoding.GetEncoding(932).GetBytes(UserData).CopyTo(wari, 0)
+        Array.Clear(textBytes, 0, 32)
+        System.Text.Encoding.GetEncoding(932).GetBytes(UserData).CopyTo(textBytes, 0)
         For i = 0 To 32 - 1
-            res(i + 32) = wari(i)
+            res(i + 32) = textBytes(i)
         Next
         temp = BitConverter.GetBytes(FileNum)
         For i = 0 To 2 - 1
