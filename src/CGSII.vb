@@ -340,7 +340,7 @@ Public Class CGSII
         End Set
     End Property
 
-#Region "Protperties_CheckFlgs"
+#Region "Properties_CheckFlgs"
     Private _isTrueExtDataTypeNum As Boolean
     Public Property IsTrueExtDataTypeNum() As Boolean
         Get
@@ -475,7 +475,7 @@ Public Class CGSII
 #End Region
 
 
-#Region "Constractors"
+#Region "Constructors"
     Public Sub New()
         Me.Title = New TitleBlock
         Me.DataRecords = New List(Of DataRecord)
@@ -1262,7 +1262,7 @@ Public Class CGSII
 
 #Region "Get..."
     ''' <summary>
-    ''' 指定の葉番を通るデータレコードのシリアル番号を取得する
+    ''' 指定の針番を通るデータレコードのシリアル番号を取得する
     ''' </summary>
     ''' <param name="stopHariban"></param>
     ''' <returns></returns>
@@ -1384,9 +1384,9 @@ Public Class CGSII
     End Function
 
     ''' <summary>
-    ''' 碑番に対応するレコードを返す
+    ''' 杼番に対応するレコードを返す
     ''' </summary>
-    ''' <param name="hiban">碑番</param>
+    ''' <param name="hiban">杼番</param>
     ''' <returns></returns>
     ''' <remarks>DLTレコードを含まない</remarks>
     Public Function GetDataRecordsFromHiban(ByVal hiban As Byte, _
@@ -1432,9 +1432,9 @@ Public Class CGSII
     End Function
 
     ''' <summary>
-    ''' 色葉番に対応するレコードを返す
+    ''' 色番に対応するレコードを返す
     ''' </summary>
-    ''' <param name="iroban">色葉番</param>
+    ''' <param name="iroban">色番</param>
     ''' <returns></returns>
     ''' <remarks>DLTレコードを含まない</remarks>
     Public Function GetDataRecordsFromIroban(ByVal iroban As UInt16, _
@@ -1494,7 +1494,7 @@ Public Class CGSII
     End Function
 
     ''' <summary>
-    ''' 指定の碑番の存在する越番一覧を取得する
+    ''' 指定の杼番の存在する越番一覧を取得する
     ''' </summary>
     ''' <param name="hiban"></param>
     ''' <returns></returns>
@@ -1538,7 +1538,7 @@ Public Class CGSII
 
 #Region "Methods_Utils"
     ''' <summary>
-    ''' レコード間で香データをコピーする
+    ''' レコード間で交換データをコピーする
     ''' </summary>
     ''' <param name="srcIndex">コピー元のインデックス</param>
     ''' <param name="dstIndex">コピー先のインデックス</param>
@@ -1565,10 +1565,10 @@ Public Class CGSII
     End Sub
 
     ''' <summary>
-    ''' 指定した葉位置の香を左右にシフトする
+    ''' 指定した針位置の交換を左右にシフトする
     ''' </summary>
     ''' <param name="slideVal">シフト値</param>
-    ''' <param name="haribans">香の指定妻位置（奇数）</param>
+    ''' <param name="haribans">交換の指定針位置（奇数）</param>
     ''' <remarks></remarks>
     Public Sub SlideKoukan(ByVal slideVal As Integer, ByRef haribans As List(Of UInt16))
         If Me.DataRecords.Count < 1 Then
@@ -1612,7 +1612,7 @@ Public Class CGSII
         Return
     End Sub
     ''' <summary>
-    ''' 指定した葉位置の香を左右にシフトする
+    ''' 指定した針位置の交換を左右にシフトする
     ''' </summary>
     ''' <param name="slideVal">シフト値</param>
     ''' <param name="rangeHaribans">シフト範囲の開始位置と終了位置の組</param>
@@ -1673,7 +1673,7 @@ Public Class CGSII
         Return
     End Sub
     ''' <summary>
-    ''' 指定した杼箱の範囲の香を左右にシフトする
+    ''' 指定した杼箱の範囲の交換を左右にシフトする
     ''' </summary>
     ''' <param name="slideVal">シフト値</param>
     ''' <param name="hibako">杼箱</param>
@@ -1699,7 +1699,7 @@ Public Class CGSII
     End Sub
 
     ''' <summary>
-    ''' 指定の碑番を持つデータレコード数を返す
+    ''' 指定の杼番を持つデータレコード数を返す
     ''' </summary>
     ''' <param name="hiban"></param>
     ''' <returns></returns>
@@ -1715,7 +1715,7 @@ Public Class CGSII
     End Function
 
     ''' <summary>
-    ''' 指定の色葉番を持つデータレコード数を返す
+    ''' 指定の色番を持つデータレコード数を返す
     ''' </summary>
     ''' <param name="iroban"></param>
     ''' <returns></returns>
@@ -1730,7 +1730,7 @@ Public Class CGSII
 #End Region
 
 #Region "Normalize"
-#Region "Ckecks"
+#Region "Checks"
     ''' <summary>
     ''' シリアル番号が連続しているか確認する
     ''' </summary>
@@ -1906,7 +1906,7 @@ Public Class CGSII
     End Function
 
     ''' <summary>
-    ''' ひとつの越内に同じ碑番が複数存在しないか確認する
+    ''' ひとつの越内に同じ杼番が複数存在しないか確認する
     ''' </summary>
     ''' <returns>true -> 存在しない、false -> 存在する</returns>
     ''' <remarks>DLT除く</remarks>
@@ -1945,7 +1945,7 @@ Public Class CGSII
         Return True
     End Function
     ''' <summary>
-    ''' ひとつの越内に同じ碑番が複数存在しないか確認する
+    ''' ひとつの越内に同じ杼番が複数存在しないか確認する
     ''' </summary>
     ''' <param name="errIndexList">不正なレコードのインデックス</param>
     ''' <returns>true -> 存在しない、false -> 存在する</returns>
@@ -2474,8 +2474,8 @@ Public Class CGSII
             End If
         End If
 
-        '葉数、行数、列数のチェック
-        '葉数
+        '針数、行数、列数のチェック
+        '針数
         If Me.Title.HariNum <> Me.TableData.HariNum Then
             Me.IsTrueHariNum = False
             CheckTitleBlock = False
@@ -2933,12 +2933,12 @@ Public Class CGSII
     End Sub
 
     ''' <summary>
-    ''' 指定した葉を通る複数色色調をすべて抽出する
+    ''' 指定した針を通る複数色色調をすべて抽出する
     ''' </summary>
-    ''' <param name="isHiban">true -> 碑番を使用する、false -> 色葉を使用する</param>
+    ''' <param name="isHiban">true -> 杼番を使用する、false -> 色番を使用する</param>
     ''' <param name="minColorNum">最小色数</param>
     ''' <param name="maxColorNum">最大色数</param>
-    ''' <param name="dispHaribans">表示葉データ</param>
+    ''' <param name="dispHaribans">表示針データ</param>
     ''' <param name="sortsList">色数順にソートするかどうか</param>
     ''' <param name="isAscending">昇順、降順</param>
     ''' <returns>色管理番号リストのリスト</returns>
@@ -2967,7 +2967,7 @@ Public Class CGSII
         Dim addKoshiColors As Action =
             Sub()
                 For i As Integer = 0 To haribanTotal - 1
-                    If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示葉一覧に存在する葉
+                    If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示針一覧に存在する針
                         If colorList(i).Count >= minColorNum Then
                             ' minColorNum is tested against the full distinct count before the
                             ' key is cut to maxColorNum. Identical keys from different koshi
@@ -2999,7 +2999,7 @@ Public Class CGSII
 
                 '各行の処理
                 For i As Integer = 0 To haribanTotal - 1
-                    If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示葉一覧に存在する葉
+                    If dispHaribansFlg = False OrElse dispHaribans.IndexOf(i + 1) <> -1 Then '表示あり OR 表示針一覧に存在する針
                         If dr.GetBit(i) Then
                             If isHiban Then
                                 Dim hiban As Byte = dr.Hiban

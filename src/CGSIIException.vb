@@ -56,7 +56,7 @@ Public Class CGSIIException
 
 #Region "CGSIIオブジェクトのデータパート（DataRecord, RecordIndex, HisouPosition, Composition）に関するエラー"
 
-#Region "म.DataRec"
+#Region "DataRec"
 	''' <summary>
 	''' DataRecオブジェクトに渡されるByte配列のデータサイズが渡したByte配列と異なる場合に設定されるエラー．
 	''' </summary>
@@ -83,13 +83,13 @@ Public Class CGSIIException
 
 	Public Const CGSE_DATAREC_BMPOUTOFRANGE As String = "指定したBitmap座標はデータの範囲外です。"
 #End Region
-#Region "म.RecInd"
+#Region "RecInd"
 	''' <summary>
 	''' RecordIndexオブジェクトに渡されるByte配列のデータサイズが渡したByte配列と異なる場合に設定されるエラー．
 	''' </summary>
 	Public Const CGSE_RECORDINDEX_DIFFERSIZE As String = "RecordIndexオブジェクトに与えるByte配列のデータサイズが異なります。"
 #End Region
-#Region "म.jacTable"
+#Region "jacTable"
 	Public Const CGSE_JACTABLE_UNREAD As String = "jacTableファイルを読み込めませんでした。"
 
 	Public Const CGSE_JACTABLE_FORMAT As String = "jacTableファイルのフォーマットが正しくありません。"
@@ -117,7 +117,7 @@ Public Class CGSIIException
 
 #Region "組織に関するエラー"
 
-#Region "म.Soshiki"
+#Region "Soshiki"
 	''' <summary>
 	''' 起点のスライド量の値が組織の大きさを上回っている場合に設定されるエラー．
 	''' </summary>
@@ -142,7 +142,7 @@ Public Class CGSIIException
 
 #Region "針使いに関するエラー"
 
-#Region "म.harituskai"
+#Region "Haritsukai"
 	Public Const CGSE_HARITSUKAI_NULL As String = "針使いデータが設定されていません。"
 	''' <summary>
 	''' No number was set at all, unlike CGSE_HARITSUKAI_INVALIDKINOUID, where a number is given but
@@ -179,7 +179,7 @@ Public Class CGSIIException
 
 #End Region
 
-#Region "uiGraphicsに関すルエラー"
+#Region "uiGraphicsに関するエラー"
 	''' <summary>
 	''' uiGraphics内に表示したい織機停止があるにもかかわらず，織機停止を選択を停止の値である0にしてUpdateしている場合設定されるエラー．
 	''' </summary>

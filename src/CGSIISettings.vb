@@ -2,7 +2,7 @@ Public Module CGSIISettings
     Dim _settingsFileName As String = "settings.xml"
 
 #Region "CGSIIディレクトリ設定"
-    'CGSII, 張り付けファイル, 組織ファイル, 掃き溜めファイル, 展開ビットマップファイル
+    'CGSII, 針使いファイル, 組織ファイル, 杼箱ファイル, 展開ビットマップファイル
     Dim _cgsIIDirPath As String = ""
     Dim _haritsukaiDirPath As String = ""
     Dim _soshikiDirPath As String = ""

@@ -17,7 +17,7 @@ Public Class DataRecord : Implements ICloneable
 	Public Property Koshiban As UInteger
 	''' <summary>連番を取得または設定します。</summary>
 	Public Property Renban As Byte
-	''' <summary>碑番を取得または設定します。</summary>
+	''' <summary>杼番を取得または設定します。</summary>
 	Public Property Hiban As Byte
 	''' <summary>色番を取得または設定します。</summary>
 	Public Property Iroban As UShort

@@ -52,7 +52,7 @@ Public Class FuzokubariData
         Next
       End Using
 
-      '張付け格納ディレクトリへの登録
+      '針使い格納ディレクトリへの登録
       If CGSIISettings.LastHaritsukaiDirPathMode = True Then
         ' The folder is everything before the last backslash. A path with no backslash names no
         ' folder, and the one already saved is kept.

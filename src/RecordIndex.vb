@@ -6,11 +6,11 @@ Public Class RecordIndex : Implements ICloneable
 
 	''' <summary>レコード通し番号(デフォルト/レコードでは参照しないが、暫定的に与えた値)を取得または設定します。</summary>
 	Public Property RecordSerialNum As UInteger
-	''' <summary>小歯飯(0~9999)を取得または設定します。</summary>
+	''' <summary>越番(0~9999)を取得または設定します。</summary>
 	Public Property Koshiban As UInteger
 	''' <summary>連番(0~255)を取得または設定します。審査でのArray番号と対応しています。</summary>
 	Public Property Renban As Byte
-	''' <summary>飯番(0~99)を取得または設定します。</summary>
+	''' <summary>杼番(0~99)を取得または設定します。</summary>
 	Public Property Hiban As Byte
 	''' <summary>色番(0~65535)を取得または設定します。</summary>
 	Public Property Iroban As UShort

@@ -24,7 +24,7 @@ Module Program
         Console.Write(cgs.Title.GetSummary())
         Console.WriteLine("越数 : " & cgs.KoshiNum.ToString())
         Console.WriteLine("紋数 : " & cgs.MonNum.ToString())
-        Console.WriteLine("碑番 : " & String.Join(", ", cgs.HibanList))
+        Console.WriteLine("杼番 : " & String.Join(", ", cgs.HibanList))
         Console.WriteLine("不具合 : " & cgs.DataProblem.Message)
     End Sub
 End Module

@@ -141,7 +141,7 @@ Public Class CGSIITests
         AssertCgsError(CGSIIException.CGSE_CGSII_INVALID_EXTENSION, Sub() read.ReadForce(InDir("a.txt")))
     End Sub
 
-    ''' <summary>4越 x 3番。3番目(碑番 9)はOTR、9番目はDLT、最後はEOD。</summary>
+    ''' <summary>4越 x 3番。3番目(杼番 9)はOTR、9番目はDLT、最後はEOD。</summary>
     Private Shared Function LookupDesign() As CGSII
         Dim design As CGSII = NewDesign(4, 3)
         design.DataRecords(2).ControlByte.IsOTR = True
@@ -420,7 +420,7 @@ Public Class CGSIITests
 
     <Fact>
     Public Sub ExtractMultipleColorList_SortsFewestColoursFirst()
-        ' 1越目は針1が碑番 1, 2, 3 を、2越目は針2が碑番 1, 2 を通る
+        ' 1越目は針1が杼番 1, 2, 3 を、2越目は針2が杼番 1, 2 を通る
         Dim design As CGSII = NewDesign(2, 3)
         For i As Integer = 0 To 2
             design.DataRecords(i).Data(0) = 1
