@@ -473,21 +473,21 @@ Public Module CGSIISettings
             Case "LastCGSIIDirPathMode"
                 ' Only the exact text "True", as Boolean.ToString writes it, gives True. Any other
                 ' text, including "true" or an empty value, gives False.
-                _lastCGSIIDirPathMode = value = "True"
+                _lastCGSIIDirPathMode = (value = "True")
             Case "LastHaritsukaiDirPathMode"
-                _lastHaritsukaiDirPathMode = value = "True"
+                _lastHaritsukaiDirPathMode = (value = "True")
             Case "LastSoshikiDirPathMode"
-                _lastSoshikiDirPathMode = value = "True"
+                _lastSoshikiDirPathMode = (value = "True")
             Case "LastHibakoDirPathMode"
-                _lastHibakoDirPathMode = value = "True"
+                _lastHibakoDirPathMode = (value = "True")
             Case "LastBmpDirPathMode"
-                _lastBmpDirPathMode = value = "True"
+                _lastBmpDirPathMode = (value = "True")
             Case "LastMtrDirPathMode"
-                _lastMtrDirPathMode = value = "True"
+                _lastMtrDirPathMode = (value = "True")
             Case "LastMonDirPathMode"
-                _lastMonDirPathMode = value = "True"
+                _lastMonDirPathMode = (value = "True")
             Case "LastIdcDirPathMode"
-                _lastIdcDirPathMode = value = "True"
+                _lastIdcDirPathMode = (value = "True")
             Case "ManualCGSIIDirPath"
                 _manualCGSIIDirPath = value
             Case "ManualHaritsukaiDirPath"
@@ -505,7 +505,7 @@ Public Module CGSIISettings
             Case "ManualIdcDirPath"
                 _manualIdcDirPath = value
             Case "WritesRecordIndex"
-                _writesRecordIndex = value = "True"
+                _writesRecordIndex = (value = "True")
             Case Else
                 ' Unknown keys return False so Read does not count them toward its format check.
                 Return False
